@@ -4,7 +4,8 @@
 ' and starts ZendaVia in its test mode, as Main does.
 Public Module TestEnv
     Public ReadOnly ExeDir As String = Path.GetDirectoryName(New Uri(GetType(Global.ZendaVia.ZendaVia).Assembly.CodeBase).LocalPath)
-    Public ReadOnly Work As String = Path.Combine(Path.GetTempPath(), "zendavia-test")
+    Private ReadOnly Kennung As String = "zv" & (ExeDir.GetHashCode() And &HFFFFFF)
+    Public ReadOnly Work As String = Path.Combine(Path.GetTempPath(), Kennung)
     Public ReadOnly Store As String = Work & "/store"
     Public ReadOnly Docs As String = Work & "/docs/"
     Public ReadOnly Property LogFile As String
@@ -30,10 +31,10 @@ Public Module TestEnv
         Environment.SetEnvironmentVariable("ZENDAVIA_MAILSTORE", Store)
         File.Delete(LogFile)
         File.Delete(ExeDir & "/ZendaVia.LastRun")
-        DB = "zv_test"
+        DB = Kennung
         Npgsql.NpgsqlConnection.ClearAllPools()
-        Exec("postgres", "DROP DATABASE IF EXISTS zv_test WITH (FORCE)")
-        Exec("postgres", "CREATE DATABASE zv_test")
+        Exec("postgres", "DROP DATABASE IF EXISTS " & DB & " WITH (FORCE)")
+        Exec("postgres", "CREATE DATABASE " & DB)
         Exec(DB, File.ReadAllText(ExeDir & "/schema.sql") & seed)
     End Sub
 
