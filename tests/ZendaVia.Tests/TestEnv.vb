@@ -22,13 +22,16 @@ Public Module TestEnv
         End Sub
     End Class
 
-    ' Fresh database (schema + seed), store, documents, log and LastRun.
+    ' Fresh database (schema + seed), store, documents, temp folder, log and LastRun.
     Public Sub Setup(Optional seed As String = "")
         Directory.SetCurrentDirectory("/")
         If Directory.Exists(Work) Then Directory.Delete(Work, True)
         Directory.CreateDirectory(Docs)
         Directory.CreateDirectory(Store & "/sync@pelvetor.test")
         Environment.SetEnvironmentVariable("ZENDAVIA_MAILSTORE", Store)
+        GCON.syKonstanten.gUserApplPath = Work & "/appl"
+        GCON.syKonstanten.gTempPath = GCON.syKonstanten.gUserApplPath & "\temp"
+        GCON.syFunktionen.CreateDirectory(GCON.syKonstanten.gTempPath)
         File.Delete(LogFile)
         File.Delete(ExeDir & "/ZendaVia.LastRun")
         DB = Kennung
