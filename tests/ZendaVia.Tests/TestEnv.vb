@@ -13,7 +13,7 @@ Public Module TestEnv
             Return ExeDir & "/Log/ZendaVia_" & Now.ToString("yyyyMMdd") & ".log"
         End Get
     End Property
-    Public DB As String
+    Public ReadOnly DB As String = Kennung
 
     Public Class Service
         Inherits Global.ZendaVia.ZendaVia
@@ -34,7 +34,6 @@ Public Module TestEnv
         GCON.syFunktionen.CreateDirectory(GCON.syKonstanten.gTempPath)
         File.Delete(LogFile)
         File.Delete(ExeDir & "/ZendaVia.LastRun")
-        DB = Kennung
         Npgsql.NpgsqlConnection.ClearAllPools()
         Exec("postgres", "DROP DATABASE IF EXISTS " & DB & " WITH (FORCE)")
         Exec("postgres", "CREATE DATABASE " & DB)
