@@ -453,7 +453,7 @@ nxt:
         ' CodeBase is a URI, so GetDirectoryName gives e.g. "file:\C:\App", and Substring(6)
         ' strips "file:\" to leave "C:\App". A new log file is started each day as
         ' ZendaVia_yyyyMMdd.log.
-        Dim xLogfile As String = PelvetorSynchKampagnen.xApplPath.Substring(6) & "\Log\ZendaVia_" & Now.Year & Format(Now.Month, "00") & Format(Now.Day, "00") & ".log"
+        Dim xLogfile As String = (PelvetorSynchKampagnen.xApplPath.Substring(6) & "\Log\ZendaVia_" & Now.Year & Format(Now.Month, "00") & Format(Now.Day, "00") & ".log").Replace("\"c, System.IO.Path.DirectorySeparatorChar)
 
         Try
             If File.Exists(xLogfile) Then

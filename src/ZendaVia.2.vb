@@ -234,10 +234,9 @@ Partial Public Class ZendaVia
 
                     If xDebug Then Logfill(LastModified & " < " & AEDA & " | User1=" & strUser1Val & " | " & oContact.DisplayName)
 
-                    ' The record is pushed outside "Both" mode (in "Both" mode only a record marked
-                    ' deleted), and only when it is newer than the contact or the contact carries no
-                    ' address number yet.
-                    If (nDirection <> "Both" Or xAdresse.ADloek = "*") And (LastModified < AEDA Or strUser1Val = "") Then
+                    ' The record is pushed in every mode when it is newer than the contact or the
+                    ' contact carries no address number yet.
+                    If (LastModified < AEDA Or strUser1Val = "") Then
 
                         ' Übertragen des Datensatzes bei Änderung
                         Dim oAdr As New Microsoft.Exchange.WebServices.Data.PhysicalAddressEntry

@@ -142,7 +142,7 @@ Partial Public Class ZendaVia
         ' Substring(6) skips the first six characters of xApplPath and throws when it is shorter;
         ' this happens outside the Try blocks. One file is written per day, named from the year
         ' and the two-digit month and day.
-        Dim NowFil As String = xApplPath.Substring(6) & "\Log\" & "ZendaVia_" & Now.Year & Format(Now.Month, "00") & Format(Now.Day, "00") & ".log"
+        Dim NowFil As String = (xApplPath.Substring(6) & "\Log\" & "ZendaVia_" & Now.Year & Format(Now.Month, "00") & Format(Now.Day, "00") & ".log").Replace("\"c, Path.DirectorySeparatorChar)
 
         Try
             If File.Exists(NowFil) Then

@@ -253,7 +253,7 @@ Partial Public Class ZendaVia
                                 UserOneValue = ""
                             End Try
 
-                            If (nDirection <> "Both" Or CurrentAddress.ADloek = "*") And (ModifiedStamp < AddressStamp Or UserOneValue = "") Then
+                            If (ModifiedStamp < AddressStamp Or UserOneValue = "") Then
 #Region "Alle anderen sychronisieren"
 
                                 If xDebug = True Then

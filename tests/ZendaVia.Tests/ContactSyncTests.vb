@@ -53,13 +53,18 @@ UPDATE AD_CI SET ACIkontakt = 'hans@neu.test' WHERE ACIart = '003'")
 
     <Fact>
     Public Sub BothModeNewContactBecomesRowItsChangeUpdatesTheRowAndDeletionMakesItPersonal()
-        Setup("INSERT INTO CODE_POS (CTPcodename, CTPindex, CTPtext) VALUES ('TITEL', '1', 'Dr.'), ('TITEL', '2', 'Mag.');")
+        Setup("INSERT INTO CODE_POS (CTPcodename, CTPindex, CTPtext) VALUES ('TITEL', '1', 'Dr.'), ('TITEL', '2', 'Mag.');
+INSERT INTO ADRESSE (ADadnr, ADadtype, ADznf1, ADvnf2, ADemail, ADtitel, ADtitelB, ADland, ADaeda) VALUES (7, 'P', 'Klein', 'Karl', 'karl@kunde.test', '0', '0', 'A', '2020-01-01');")
         Dim datei = Put(Box, "Contacts", "Berger.contact", "<Contact><GivenName>Max</GivenName><Surname>Berger</Surname><DisplayName>Max Berger</DisplayName>" &
             "<CompanyName>Berger GmbH</CompanyName><Email key=""EmailAddress1"">max@berger.test</Email><Email key=""EmailAddress2"">max@privat.test</Email>" &
             "<Phone key=""HomePhone"">(0316) 123/45</Phone><Phone key=""OtherTelephone"">0316 777</Phone>" &
             "<Address key=""Home"" Street=""Seeweg 3"" PostalCode=""CH-8001"" City=""Zürich"" /><Property tag=""14917"">Herr Dr.</Property></Contact>")
-        Assert.Contains("C add - Max Berger | Max Berger (", Pass("Direction-1=Both"))
-        Dim r = Assert.Single(Rows("SELECT * FROM ADRESSE").Rows.Cast(Of DataRow))
+        Dim text = Pass("Direction-1=Both")
+        Assert.Contains("C add - Max Berger | Max Berger (", text)
+        ' The row without a contact is pushed in Both mode too, and its contact carries its number.
+        Assert.Contains("O chg - Karl Klein (7)", text)
+        Assert.Contains("Address|32847|7", Werte(XElement.Load(Files(Box, "Contacts").Single(Function(f) f <> datei)), "Property"))
+        Dim r = Assert.Single(Rows("SELECT * FROM ADRESSE WHERE ADadnr <> 7").Rows.Cast(Of DataRow))
         Dim adnr = r("adadnr").ToString
         Assert.Equal("P|1|1|Berger|Max|Berger Max, Dr.|Seeweg 3|CH|8001|Zürich|0316 12345|max@berger.test",
                      Felder(r, "adadtype", "adanrede", "adtitel", "adznf1", "advnf2", "adsube", "adstrasse", "adland", "adplz", "adort", "adtelp", "ademail"))
@@ -67,7 +72,7 @@ UPDATE AD_CI SET ACIkontakt = 'hans@neu.test' WHERE ACIart = '003'")
         Assert.Equal("001|0316 777;003|max@privat.test", String.Join(";", Rows("SELECT ACIart, ACIkontakt FROM AD_CI WHERE ACIadnr = " & adnr & " ORDER BY ACIart").Rows.Cast(Of DataRow).Select(Function(x) Felder(x, "aciart", "acikontakt"))))
         Assert.Equal(1L, Value("SELECT count(*) FROM GRUPPE_MBR WHERE GRMhgruppe = '0' AND GRMprojektnr = 0 AND GRMgruppe = 'EXCHANGE' AND GRMzusendekez = 'P' AND GRMadnr = " & adnr))
         ' The number is written back into the same contact file, and the row takes its change time.
-        Dim c = XElement.Load(Assert.Single(Files(Box, "Contacts")))
+        Dim c = XElement.Load(datei)
         Assert.Equal(adnr, c.Elements("Property").Single(Function(e) e.@set = "Address" AndAlso e.@id = "32847").Value)
         Assert.Equal(File.GetLastWriteTime(datei).ToString("s"), CDate(r("adaeda")).ToString("s"))
 
@@ -79,10 +84,10 @@ UPDATE AD_CI SET ACIkontakt = 'hans@neu.test' WHERE ACIart = '003'")
         c.Save(datei)
         File.SetLastWriteTime(datei, Now.AddMinutes(5))
         Assert.Contains("C chg - Max Berger | Max Berger-Huber (" & adnr & ")", Pass("Direction-1=Both"))
-        r = Assert.Single(Rows("SELECT * FROM ADRESSE").Rows.Cast(Of DataRow))
+        r = Assert.Single(Rows("SELECT * FROM ADRESSE WHERE ADadnr <> 7").Rows.Cast(Of DataRow))
         Assert.Equal("Berger-Huber|0316 999", Felder(r, "adznf1", "adtelp"))
         Assert.Equal(File.GetLastWriteTime(datei).ToString("s"), CDate(r("adaeda")).ToString("s"))
-        Assert.Equal("003|max@neu.test", String.Join(";", Rows("SELECT ACIart, ACIkontakt FROM AD_CI").Rows.Cast(Of DataRow).Select(Function(x) Felder(x, "aciart", "acikontakt"))))
+        Assert.Equal("003|max@neu.test", String.Join(";", Rows("SELECT ACIart, ACIkontakt FROM AD_CI WHERE ACIadnr = " & adnr).Rows.Cast(Of DataRow).Select(Function(x) Felder(x, "aciart", "acikontakt"))))
 
         ' A row marked deleted turns its contact Personal, so it is no longer taken back.
         Exec(DB, "UPDATE ADRESSE SET ADloek = '*', ADaeda = " & Stamp(Now.AddHours(1)))

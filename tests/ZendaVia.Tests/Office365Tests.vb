@@ -27,7 +27,13 @@ Public Class Office365Tests
         Assert.Contains(">hans@kunde.test</Email>", c)
         Assert.Contains("<Property set=""Address"" id=""32847"">1</Property>", c)
 
-        ' Both: a contact without a number becomes an address; its number goes back into the contact.
+        ' Both, in one pass: a row without a contact is pushed, a contact without a number becomes an address and gets
+        ' its number, a contact changed after its row updates the row, and the row marked deleted turns its contact Personal.
+        Exec(DB, "INSERT INTO ADRESSE (ADadnr, ADadtype, ADznf1, ADvnf2, ADemail, ADtitel, ADtitelB, ADland, ADaeda) VALUES
+ (2, 'P', 'Klein', 'Karl', 'karl@kunde.test', '0', '0', 'A', '2099-01-01'), (3, 'P', 'Alt', 'Otto', 'otto@kunde.test', '0', '0', 'A', '2020-01-01');
+UPDATE ADRESSE SET ADloek = '*' WHERE ADadnr = 1")
+        Put("office@pelvetor.test", "Contacts", "Otto.contact", "<Contact><GivenName>Otto</GivenName><Surname>Altmann</Surname><DisplayName>Otto Altmann</DisplayName>" &
+            "<Sensitivity>Normal</Sensitivity><Email key=""EmailAddress1"">otto@kunde.test</Email><Property set=""Address"" id=""32847"">3</Property></Contact>")
         Dim neu = Put("office@pelvetor.test", "Contacts", "Neu.contact", "<Contact><GivenName>Nina</GivenName><Surname>Neu</Surname><DisplayName>Nina Neu</DisplayName>" &
             "<Sensitivity>Normal</Sensitivity><Email key=""EmailAddress1"">nina@kunde.test</Email></Contact>")
         text = Run365("Exchange-Mailbox1=office@pelvetor.test|x|y", "Direction-1=Both")
@@ -36,6 +42,12 @@ Public Class Office365Tests
         Assert.Contains("C add - Nina Neu | Nina Neu (" & adnr & ")", text)
         Assert.Contains("<Property set=""Address"" id=""32847"">" & adnr & "</Property>", File.ReadAllText(neu))
         Assert.Equal(1L, Value("SELECT count(*) FROM GRUPPE_MBR WHERE GRMgruppe = 'EXCHANGE' AND GRMadnr = " & adnr))
+        Assert.Contains("O chg - Karl Klein (2)", text)
+        Assert.Single(Files("office@pelvetor.test", "Contacts"), Function(f) File.ReadAllText(f).Contains("<Property set=""Address"" id=""32847"">2</Property>"))
+        Assert.Contains("C chg - Otto Altmann | Otto Altmann (3)", text)
+        Assert.Equal("Altmann", Value("SELECT ADznf1 FROM ADRESSE WHERE ADadnr = 3"))
+        Assert.Contains("O (*) - Hans Muster (1)", text)
+        Assert.Contains("<Sensitivity>Personal</Sensitivity>", File.ReadAllText(Files("office@pelvetor.test", "Contacts").Single(Function(f) File.ReadAllText(f).Contains(">hans@kunde.test<"))))
     End Sub
 
     <Fact>

@@ -15,7 +15,7 @@ INSERT INTO ADRESSE (ADadnr, ADadtype, ADznf1, ADvnf2, ADemail, ADtitel, ADtitel
         LastService.Halt()
         Assert.Contains("<LastRun>", File.ReadAllText(ExeDir & "/ZendaVia.LastRun"))
         Assert.Contains("ZendaVia wurde gestoppt", Log())
-        Assert.True(File.Exists(LogFile))
+        Assert.Matches("(?s)ZendaVia wurde gestartet.*Synchronisieren 2 Adressen.*ZendaVia wurde gestoppt", File.ReadAllText(LogFile))
         ' The next start filters on the LastRun it reads: only the address changed after it is left.
         Assert.Contains("Synchronisieren 1 Adressen", Pass())
     End Sub

@@ -84,7 +84,7 @@ Public Module TestEnv
     End Sub
 
     ' One test-mode start (Intervall 0 runs one pass inside OnStart); returns what it logged. Logfill writes each line
-    ' to the console too; under Mono its File.Exists misses the relative "\" path, so the log file keeps the last line only.
+    ' to the day's log file and to the console; this reads the console's copy, which holds this start's lines only.
     Public Function Pass(ParamArray settings As String()) As String
         WriteIni(settings)
         Output = New StringWriter
