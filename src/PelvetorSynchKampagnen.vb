@@ -262,6 +262,7 @@ Public Class PelvetorSynchKampagnen
                                             xGFVTL.GFVkopie = 0
                                             If Not (xGFVTL.Insert_GFALL_VTL_nocheck(xGFVTL)) Then
                                                 Logfill("Fehler bei Insert_GFALL_VTL", False)
+                                                GBO.A_BO.Geschäftsfall_löschen(xGFALL.GFgfnummer, 0)
                                                 Continue For
                                             End If
                                         Catch ex As Exception
@@ -283,7 +284,7 @@ Public Class PelvetorSynchKampagnen
 
                                     ' Additional recipients are linked only for sent mail with
                                     ' more than one recipient. The loop runs from 1 to Count and
-                                    ' includes the first recipient.
+                                    ' skips the address already linked as participant above.
                                     If xKAMP.KPinout = "A" And (xMailItem.Recipients.Count > 1) Then
                                         Dim xAr As Integer
                                         Try
@@ -312,7 +313,7 @@ Public Class PelvetorSynchKampagnen
                                                         Trace.WriteLine("Fehler bei Zugriff auf &H39FE001E :" & ex.ToString)
                                                     End Try
                                                 End If
-                                                If xGFVTL.GFVadnr <> 0 Then
+                                                If xGFVTL.GFVadnr <> 0 And xGFVTL.GFVadnr <> xKAMPR.KPRadnr Then
                                                     xGFVTL.GFVsort = GBO.ADRESSE.GetF_ADsube(xGFVTL.GFVadnr, False)
                                                     xGFVTL.GFVzuskennz = "P"
                                                     xGFVTL.GFVkopie = 0

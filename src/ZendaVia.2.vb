@@ -478,6 +478,8 @@ Partial Public Class ZendaVia
                         Try
                             oResponse = ExService.FindItems(oContacts.Id, view)
                             For Each oItem As Item In oResponse.Items
+                                ' Distribution lists and other items that are not contacts are skipped.
+                                If Not TypeOf oItem Is Contact Then Continue For
                                 oContact = CType(oItem, Contact)
 
                                 Try
@@ -501,10 +503,12 @@ Partial Public Class ZendaVia
 
                                                 If Len(strUser1Val) > 0 Then
                                                     oContact.SetExtendedProperty(FilterProp_Entry, strUser1Val)
-                                                    ' After the number is written back, ADaeda is set
-                                                    ' from the contact's LastModifiedTime, so both sides
-                                                    ' carry matching change times.
+                                                    ' After the number is written back and the contact
+                                                    ' reloaded, ADaeda is set from the contact's
+                                                    ' LastModifiedTime, so both sides carry matching
+                                                    ' change times.
                                                     oContact.Update(ConflictResolutionMode.AlwaysOverwrite)
+                                                    oContact.Load()
                                                     Dim xAdresse As New GBO.ADRESSE
                                                     xAdresse = GBO.ADRESSE.Read_ADRESSE(strUser1Val, False)
                                                     If Not xAdresse Is Nothing Then
@@ -531,6 +535,7 @@ Partial Public Class ZendaVia
                                                     If Len(strUser1Val) > 0 Then
                                                         oContact.SetExtendedProperty(FilterProp_Entry, strUser1Val)
                                                         oContact.Update(ConflictResolutionMode.AlwaysOverwrite)
+                                                        oContact.Load()
                                                         xAdresse = New GBO.ADRESSE
                                                         xAdresse = GBO.ADRESSE.Read_ADRESSE(strUser1Val, False)
                                                         If Not xAdresse Is Nothing Then

@@ -82,7 +82,7 @@ Partial Public Class ZendaVia
             If mail <> "" Then
                 ' The sender matches by case-insensitive suffix. If the recipients don't match,
                 ' the origin set here stays and the next entry is still tried.
-                If email.Sender.Address.ToLower().EndsWith(mail.ToLower()) Then
+                If email.Sender IsNot Nothing AndAlso email.Sender.Address.ToLower().EndsWith(mail.ToLower()) Then
                     KAMPR.KPRherkunft = mail.ToLower()
                     ' "*" takes the area for any recipient and sets no user. Entries are checked
                     ' in list order, so the first matching entry wins.
@@ -112,7 +112,7 @@ Weiter:
         For Each mailAttachment As Attachment In IncomeMail.Attachments
             ' Either the content type or the file name can mark an attachment as XML. Only the
             ' first XML attachment is read, because of the Exit For further down.
-            If TypeOf mailAttachment Is Microsoft.Exchange.WebServices.Data.FileAttachment And (mailAttachment.ContentType.Contains("xml") Or mailAttachment.Name.EndsWith(".xml")) Then
+            If TypeOf mailAttachment Is Microsoft.Exchange.WebServices.Data.FileAttachment AndAlso (mailAttachment.ContentType.Contains("xml") Or mailAttachment.Name.EndsWith(".xml")) Then
                 KAMPR.KPRart = "VK"
                 Dim fileAtt As FileAttachment = TryCast(mailAttachment, FileAttachment)
                 ' GetFileName drops any path parts in the attachment name, so the file lands in
@@ -250,7 +250,7 @@ Weiter:
                 End If
                 Exit For
             ElseIf KAMPR.KPRherkunft = "wixforms.com" And (KAMPR.KPRtext.ToLower.Contains("carat") Or KAMPR.KPRtext.ToLower.Contains("annelies q.")) Then
-                If TypeOf mailAttachment Is Microsoft.Exchange.WebServices.Data.FileAttachment And (mailAttachment.ContentType.Contains("pdf") Or mailAttachment.Name.EndsWith(".pdf")) Then
+                If TypeOf mailAttachment Is Microsoft.Exchange.WebServices.Data.FileAttachment AndAlso (mailAttachment.ContentType.Contains("pdf") Or mailAttachment.Name.EndsWith(".pdf")) Then
                     Dim fileAtt As FileAttachment = TryCast(mailAttachment, FileAttachment)
                     Dim attFile As String = gTempPath + "\" + Path.GetFileName(fileAtt.Name)
                     fileAtt.Load(attFile)
@@ -404,15 +404,15 @@ Weiter:
                     End If
                 End If
             End If
-            ' With no remarks, the URL- and HTML-decoded text body is used. Tags are then stripped
+            ' With no remarks, the HTML-decoded text body is used. Tags are then stripped
             ' non-greedily, so "<b>Hi</b>" gives "Hi".
-            If .KPRbemerkungen = "" Then .KPRbemerkungen = System.Net.WebUtility.HtmlDecode(System.Net.WebUtility.UrlDecode(IncomeMail.TextBody))
+            If .KPRbemerkungen = "" Then .KPRbemerkungen = System.Net.WebUtility.HtmlDecode(IncomeMail.TextBody)
             .KPRbemerkungen = System.Text.RegularExpressions.Regex.Replace(.KPRbemerkungen, "<.*?>", "")
             ' If the insert fails, nothing is filed and the mail is left in place.
             If .Insert_KAMPR(KAMPR) Then
-                Logfill(email.Sender.Address.ToLower().Substring(email.Sender.Address.LastIndexOf("@") + 1) + " | " + Kunden_Email + " | " + email.Subject)
+                Logfill(If(email.Sender Is Nothing, "", email.Sender.Address.ToLower().Substring(email.Sender.Address.LastIndexOf("@") + 1)) + " | " + Kunden_Email + " | " + email.Subject)
             Else
-                Logfill("FEHLER bei: " + email.Sender.Address.ToLower().Substring(email.Sender.Address.LastIndexOf("@") + 1) + " | " + Kunden_Email + " | " + email.Subject)
+                Logfill("FEHLER bei: " + If(email.Sender Is Nothing, "", email.Sender.Address.ToLower().Substring(email.Sender.Address.LastIndexOf("@") + 1)) + " | " + Kunden_Email + " | " + email.Subject)
                 Exit Sub
             End If
         End With
@@ -503,6 +503,7 @@ Weiter:
                 rV.GFVkopie = 0
                 If rV.Insert_GFALL_VTL_nocheck(rV) = False Then
                     Logfill("Fehler bei Insert_GFALL_VTL")
+                    Geschäftsfall_löschen(rGFALL.GFgfnummer, 0)
                     Exit Sub
                 End If
             Catch ex As Exception

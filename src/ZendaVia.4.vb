@@ -274,10 +274,9 @@ Partial Public Class ZendaVia
                 End If
                 ' A postal code over 10 characters with no city is split at spaces: "1010 Wien
                 ' Zentrum" gives postal code "1010" and city "Wien", and later words are lost.
-                ' With no space, GetValue(1) throws, the outer handler logs it, and no record is
-                ' created.
+                ' With no space, the postal code is kept whole.
                 If ADplz.Length > 10 Then
-                    If ADort = "" Then
+                    If ADort = "" And ADplz.Contains(" ") Then
                         ADort = ADplz.Split(New Char() {" "c}).GetValue(1)
                         ADplz = ADplz.Split(New Char() {" "c}).GetValue(0)
                     End If

@@ -112,7 +112,7 @@ Partial Public Class ZendaVia
 
             Return lCode
         Catch ex As Exception
-            MsgBox(ex.ToString, MsgBoxStyle.Critical, "Fehler in get_Code")
+            Logfill("Fehler in get_Code: " & ex.ToString)
             Return ""
         End Try
 
@@ -248,9 +248,9 @@ Partial Public Class ZendaVia
 
         lContact = Nothing
 
-        ' The contact changed above now holds "9999", so this second search can only find a
-        ' different contact still marked "1930", and that one is hard-deleted with no recovery.
-        findResults = ExService.FindItems(lfolderid.Id, lSearchFilter, view)
+        ' The contact changed above now holds "9999", so the second search looks for that value and
+        ' hard-deletes the test contact with no recovery.
+        findResults = ExService.FindItems(lfolderid.Id, New Microsoft.Exchange.WebServices.Data.SearchFilter.IsEqualTo(ContactTypOptProp, "9999"), view)
         If findResults.Items.Count > 0 Then
             lContact = CType(findResults.Items(0), Microsoft.Exchange.WebServices.Data.Contact)
 
@@ -269,8 +269,8 @@ Partial Public Class ZendaVia
         oContacts = ContactsFolder.Bind(ExService, WellKnownFolderName.Contacts)
 
         ' At most 1000 contacts are read in one call with no paging. A folder of 2500 yields 1000,
-        ' and one of 300 yields 300.
-        Dim nAnzahl As Integer = If(oContacts.TotalCount < 1000, oContacts.TotalCount, 1000)
+        ' one of 300 yields 300, and an empty one asks for 1000.
+        Dim nAnzahl As Integer = If(oContacts.TotalCount > 0 And oContacts.TotalCount < 1000, oContacts.TotalCount, 1000)
 
         Dim vmeaSearchText As Object = String.Empty
         Dim vmeaSearchFolder As Object = String.Empty
@@ -379,6 +379,8 @@ Partial Public Class ZendaVia
                 findResults = ExService.FindItems(lFolder.Id, ItemView1)
 
                 For Each contact In findResults.Items
+                    ' Distribution lists and other items that are not contacts are skipped.
+                    If Not TypeOf contact Is Microsoft.Exchange.WebServices.Data.Contact Then Continue For
                     oContakt = CType(contact, Microsoft.Exchange.WebServices.Data.Contact)
                     Try
                         ' When the property is absent, vADnr comes back as Nothing, and
@@ -430,7 +432,7 @@ Partial Public Class ZendaVia
 
                 If nMoreItems Then
                     ' The offset step must equal the page size of 50 set on ItemView1. The loop
-                    ' ends only when MoreAvailable turns false.
+                    ' ends when MoreAvailable turns false or a search fails.
                     ItemView1.Offset += 50
                     ' Offset / 50 is a Double. Offset 100 prints page 2, counting the first page
                     ' as 0.
@@ -439,6 +441,7 @@ Partial Public Class ZendaVia
 
             Catch ex As Exception
                 Console.WriteLine("Error: {0}", ex.Message)
+                nMoreItems = False
             End Try
 
         End While

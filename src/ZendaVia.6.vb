@@ -518,6 +518,7 @@ Partial Public Class ZendaVia
                                     PageResults = ExService.FindItems(ContactFolder.Id, PageView)
 
                                     For Each CurrentItem As Item In PageResults.Items
+                                        If Not TypeOf CurrentItem Is Contact Then Continue For
                                         CurrentContact = CurrentItem
 
                                         Try
@@ -542,6 +543,7 @@ Partial Public Class ZendaVia
                                                         If Len(UserOneValue) > 0 Then
                                                             .SetExtendedProperty(AddressNumberProperty, UserOneValue)
                                                             .Update(ConflictResolutionMode.AlwaysOverwrite)
+                                                            .Load()
                                                             ExistingAddress = New ADRESSE
                                                             ExistingAddress = ADRESSE.Read_ADRESSE(UserOneValue, False)
                                                             If ExistingAddress Is Nothing Then
@@ -567,6 +569,7 @@ Partial Public Class ZendaVia
                                                             If Len(UserOneValue) > 0 Then
                                                                 .SetExtendedProperty(AddressNumberProperty, UserOneValue)
                                                                 .Update(ConflictResolutionMode.AlwaysOverwrite)
+                                                                .Load()
                                                                 MatchedAddress = New ADRESSE
                                                                 MatchedAddress = ADRESSE.Read_ADRESSE(UserOneValue, False)
                                                                 If MatchedAddress Is Nothing Then
@@ -930,7 +933,7 @@ Partial Public Class ZendaVia
 
                                 For Each CurrentAttachment As Attachment In BoundMessage.Attachments
 
-                                    If TypeOf CurrentAttachment Is FileAttachment And CurrentAttachment.ContentType.Contains("xml") Then
+                                    If TypeOf CurrentAttachment Is FileAttachment AndAlso CurrentAttachment.ContentType.Contains("xml") Then
 
                                         Dim XmlAttachment = TryCast(CurrentAttachment, FileAttachment)
                                         Dim XmlFilePath As String = TempAttachmentPath(XmlAttachment.Name)
@@ -1100,7 +1103,7 @@ Partial Public Class ZendaVia
 
                                         For Each CurrentImage As Attachment In BoundMessage.Attachments
 
-                                            If TypeOf CurrentImage Is FileAttachment And CurrentImage.ContentType.Contains("/jpeg") Then
+                                            If TypeOf CurrentImage Is FileAttachment AndAlso CurrentImage.ContentType.Contains("/jpeg") Then
 
                                                 Dim ImageAttachment = TryCast(CurrentImage, FileAttachment)
                                                 Dim ImageFilePath As String = TempAttachmentPath(ImageAttachment.Name)
@@ -1234,6 +1237,7 @@ Partial Public Class ZendaVia
 
                                                 If PrimaryRoute.Insert_GFALL_VTL_nocheck(PrimaryRoute) = False Then
                                                     Logfill("Fehler bei Insert_GFALL_VTL")
+                                                    A_BO.Geschäftsfall_löschen(BusinessCase.GFgfnummer, 0)
                                                     Continue For
                                                 End If
                                             Catch ex As Exception
@@ -1256,6 +1260,7 @@ Partial Public Class ZendaVia
 
                                                 If SecondaryRoute.Insert_GFALL_VTL_nocheck(SecondaryRoute) = False Then
                                                     Logfill("Fehler bei Insert_GFALL_VTL")
+                                                    A_BO.Geschäftsfall_löschen(BusinessCase.GFgfnummer, 0)
                                                     Continue For
                                                 End If
                                             Catch ex As Exception
@@ -1358,6 +1363,9 @@ Partial Public Class ZendaVia
                                                     SendError = ex
                                                     Logfill("Fehler beim Senden einer Mängelmeldung." & vbCrLf & SendError.ToString)
                                                 End Try
+                                                OutgoingMail.Dispose()
+                                                Smtp.Dispose()
+                                                TemplateMessage.Dispose()
 #End Region
                                             End If
 #End Region

@@ -370,15 +370,16 @@ Partial Public Class ZendaVia
 		Console.WriteLine("Timer - start")
 
 		' The times are compared as text, so the window check relies on a zero-padded 24-hour
-		' short time format.
-		If Me.ZeitVon.ToShortTimeString <= Now.ToShortTimeString And Me.ZeitBis.ToShortTimeString >= Now.ToShortTimeString Then
+		' short time format. A window whose start lies after its end runs over midnight.
+		If If(Me.ZeitVon.ToShortTimeString <= Me.ZeitBis.ToShortTimeString, Me.ZeitVon.ToShortTimeString <= Now.ToShortTimeString And Me.ZeitBis.ToShortTimeString >= Now.ToShortTimeString, Me.ZeitVon.ToShortTimeString <= Now.ToShortTimeString Or Me.ZeitBis.ToShortTimeString >= Now.ToShortTimeString) Then
 			If Me.xDebug Then
 				Logfill(Me.ZeitVon.ToShortTimeString & "<= " & Now.ToShortTimeString & "<= " & Me.ZeitBis.ToShortTimeString)
 			End If
 		Else
-			' nextTick starts at midnight and moves in Intervall steps until it falls inside the
-			' window, e.g. 24 steps of 15 minutes reach 06:00.
-			While Not (nextTick.ToShortTimeString >= Me.ZeitVon.ToShortTimeString And nextTick.ToShortTimeString <= Me.ZeitBis.ToShortTimeString)
+			' nextTick starts at midnight and moves in Intervall steps, for one day at most, until it
+			' falls inside the window, e.g. 24 steps of 15 minutes reach 06:00. Midnight lies inside
+			' a window that runs over midnight, and without an interval there are no steps.
+			While Me.Intervall > 0 And nextTick.Day = 1 And Me.ZeitVon.ToShortTimeString <= Me.ZeitBis.ToShortTimeString And Not (nextTick.ToShortTimeString >= Me.ZeitVon.ToShortTimeString And nextTick.ToShortTimeString <= Me.ZeitBis.ToShortTimeString)
 				nextTick = DateAdd(DateInterval.Minute, Me.Intervall, nextTick)
 				If Me.xDebug Then
 					Logfill("Nexttick=" & nextTick.ToShortTimeString & ", ZeitVon=" & Me.ZeitVon.ToShortTimeString & ", ZeitBis=" & Me.ZeitBis.ToShortTimeString)

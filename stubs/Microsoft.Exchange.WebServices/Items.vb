@@ -367,6 +367,15 @@ Public Class FileAttachment
     End Sub
 End Class
 
+' An attached mail (message/rfc822); as with Exchange, it has no content type.
+Public Class ItemAttachment
+    Inherits Attachment
+
+    Friend Sub New(Teil As MimeEntity)
+        MyBase.New(If(Teil.ContentDisposition?.FileName, ""), Nothing)
+    End Sub
+End Class
+
 ' A mail is one RFC 822 file <name>.eml; header X-Read: true marks it read.
 Public Class EmailMessage
     Inherits Item
@@ -441,10 +450,10 @@ Public Class EmailMessage
         End Get
     End Property
 
-    ' Every part but an inline text part counts as an attachment, as with Exchange.
+    ' Every part but an inline text part counts as an attachment, as with Exchange; an attached mail is an item attachment.
     Public ReadOnly Property Attachments As List(Of Attachment)
         Get
-            Return New List(Of Attachment)(xMail.BodyParts.OfType(Of MimePart).Where(Function(p) p.IsAttachment OrElse Not TypeOf p Is TextPart).Select(Function(p) New FileAttachment(p)))
+            Return New List(Of Attachment)(xMail.BodyParts.Where(Function(p) p.IsAttachment OrElse Not TypeOf p Is TextPart).Select(Function(p) If(TypeOf p Is MessagePart, New ItemAttachment(p), CType(New FileAttachment(p), Attachment))))
         End Get
     End Property
 End Class

@@ -59,11 +59,13 @@ INSERT INTO ADRESSE (ADadnr, ADadtype, ADznf1, ADvnf2, ADemail, ADtitel, ADtitel
             "<CompanyName>Berger GmbH</CompanyName><Email key=""EmailAddress1"">max@berger.test</Email><Email key=""EmailAddress2"">max@privat.test</Email>" &
             "<Phone key=""HomePhone"">(0316) 123/45</Phone><Phone key=""OtherTelephone"">0316 777</Phone>" &
             "<Address key=""Home"" Street=""Seeweg 3"" PostalCode=""CH-8001"" City=""Zürich"" /><Property tag=""14917"">Herr Dr.</Property></Contact>")
+        ' An item that is not a contact, listed first, is passed over.
+        Put(Box, "Contacts", "Aaa Notiz.eml", "From: sync@pelvetor.test" & vbCrLf & "Subject: Notiz" & vbCrLf & vbCrLf & "Text" & vbCrLf)
         Dim text = Pass("Direction-1=Both")
         Assert.Contains("C add - Max Berger | Max Berger (", text)
         ' The row without a contact is pushed in Both mode too, and its contact carries its number.
         Assert.Contains("O chg - Karl Klein (7)", text)
-        Assert.Contains("Address|32847|7", Werte(XElement.Load(Files(Box, "Contacts").Single(Function(f) f <> datei)), "Property"))
+        Assert.Contains("Address|32847|7", Werte(XElement.Load(Files(Box, "Contacts").Single(Function(f) f <> datei AndAlso f.EndsWith(".contact"))), "Property"))
         Dim r = Assert.Single(Rows("SELECT * FROM ADRESSE WHERE ADadnr <> 7").Rows.Cast(Of DataRow))
         Dim adnr = r("adadnr").ToString
         Assert.Equal("P|1|1|Berger|Max|Berger Max, Dr.|Seeweg 3|CH|8001|Zürich|0316 12345|max@berger.test",

@@ -43,10 +43,10 @@ INSERT INTO KAMP (KPkid, KPbezeichnung, KPinout, KPdatvon, KPdatbis, KPmail, KPp
         r = k.Rows(0)
         Assert.Equal({"fremd@irgendwo.test", 0L, ""}, {r!kprmailtel, r!kpradnr, r!kprname})
         Assert.Equal(0L, Value("SELECT count(*) FROM GFALL_VTL WHERE GFVgfnummer = " & r!gfgfnummer.ToString()))
-        ' Sent mail: the first recipient is the lead, both recipients join the case.
+        ' Sent mail: the first recipient is the lead, each recipient joins the case once.
         r = k.Rows(2)
         Assert.Equal({2L, 12L, "1", -3}, {r!kprkid, r!kpradnr, r!kprstatus, r!gfgfvorlagenr})
-        Assert.Equal("12,13", Value("SELECT string_agg(DISTINCT GFVadnr::text, ',') FROM GFALL_VTL WHERE GFVgfnummer = " & r!gfgfnummer.ToString()))
+        Assert.Equal("12,13", Value("SELECT string_agg(GFVadnr::text, ',' ORDER BY GFVadnr) FROM GFALL_VTL WHERE GFVgfnummer = " & r!gfgfnummer.ToString()))
 
         Verarbeite()
         Assert.Equal(3L, Value("SELECT count(*) FROM KAMPR"))

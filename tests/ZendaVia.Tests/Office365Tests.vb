@@ -28,12 +28,14 @@ Public Class Office365Tests
         Assert.Contains("<Property set=""Address"" id=""32847"">1</Property>", c)
 
         ' Both, in one pass: a row without a contact is pushed, a contact without a number becomes an address and gets
-        ' its number, a contact changed after its row updates the row, and the row marked deleted turns its contact Personal.
+        ' its number, a contact changed after its row updates the row, the row marked deleted turns its contact Personal, and
+        ' an item that is not a contact, listed first, is passed over.
         Exec(DB, "INSERT INTO ADRESSE (ADadnr, ADadtype, ADznf1, ADvnf2, ADemail, ADtitel, ADtitelB, ADland, ADaeda) VALUES
  (2, 'P', 'Klein', 'Karl', 'karl@kunde.test', '0', '0', 'A', '2099-01-01'), (3, 'P', 'Alt', 'Otto', 'otto@kunde.test', '0', '0', 'A', '2020-01-01');
 UPDATE ADRESSE SET ADloek = '*' WHERE ADadnr = 1")
         Put("office@pelvetor.test", "Contacts", "Otto.contact", "<Contact><GivenName>Otto</GivenName><Surname>Altmann</Surname><DisplayName>Otto Altmann</DisplayName>" &
             "<Sensitivity>Normal</Sensitivity><Email key=""EmailAddress1"">otto@kunde.test</Email><Property set=""Address"" id=""32847"">3</Property></Contact>")
+        Put("office@pelvetor.test", "Contacts", "Aaa Notiz.eml", "From: office@pelvetor.test" & vbCrLf & "Subject: Notiz" & vbCrLf & vbCrLf & "Text" & vbCrLf)
         Dim neu = Put("office@pelvetor.test", "Contacts", "Neu.contact", "<Contact><GivenName>Nina</GivenName><Surname>Neu</Surname><DisplayName>Nina Neu</DisplayName>" &
             "<Sensitivity>Normal</Sensitivity><Email key=""EmailAddress1"">nina@kunde.test</Email></Contact>")
         text = Run365("Exchange-Mailbox1=office@pelvetor.test|x|y", "Direction-1=Both")
@@ -67,10 +69,12 @@ INSERT INTO ADRESSE (ADadnr, ADadtype, ADanrede, ADtitel, ADznf1, ADvnf2, ADsube
             m.BodyHtml = "<html><body><p>&amp;A,</p><p>Ihre Meldung: &amp;B</p></body></html>"
             m.Save(Work & "/mng.msg")
         End Using
-        Put("anfrage@pelvetor.test", "Inbox", "anfrage.eml", Mail("Portal <noreply@portal.test>", "anfrage@pelvetor.test", "Anfrage Seeblick T1",
+        ' Each mail also carries an attached mail, which has no content type.
+        Dim weiter = {"message/rfc822", "weiter.eml", "From: eva@kunde.test" & vbCrLf & "Subject: Vorher" & vbCrLf & vbCrLf & "Text" & vbCrLf}
+        Put("anfrage@pelvetor.test", "Inbox", "anfrage.eml", Mail("Portal <noreply@portal.test>", "anfrage@pelvetor.test", "Anfrage Seeblick T1", weiter,
             {"application/xml", "feedback.xml", "<openimmo_feedback><objekt><oobj_id>100-T1</oobj_id><interessent><vorname>Sam</vorname><nachname>Sucher</nachname>" &
              "<email>sam@kunde.test</email><tel>0664 1</tel><anfrage>Ist T1 frei?</anfrage></interessent></objekt></openimmo_feedback>"}))
-        Put("maengel@pelvetor.test", "Inbox", "mangel.eml", Mail("app@pelvetor.test", "maengel@pelvetor.test", "Mangel erfasst T1",
+        Put("maengel@pelvetor.test", "Inbox", "mangel.eml", Mail("app@pelvetor.test", "maengel@pelvetor.test", "Mangel erfasst T1", weiter,
             {"application/xml", "mangel.xml", "<mangel><projektnummer>100</projektnummer><einheitennummer>T1</einheitennummer><adressnummer>10</adressnummer>" &
              "<email>eva@kunde.test</email><mangelart>2</mangelart><raum>2</raum><beschreibung>Riss in der Wand</beschreibung>" &
              "<kontakt><name>Helfer</name><vorname>Hugo</vorname><email>hugo@kunde.test</email></kontakt></mangel>"},

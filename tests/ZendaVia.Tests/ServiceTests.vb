@@ -21,11 +21,18 @@ INSERT INTO ADRESSE (ADadnr, ADadtype, ADznf1, ADvnf2, ADemail, ADtitel, ADtitel
     End Sub
 
     <Fact>
-    Public Sub NoPassOutsideTheTimeWindow()
+    Public Sub PassRunsOnlyInsideTheTimeWindowAlsoOneOverMidnight()
         Setup(Seed)
-        Dim text = Pass("Zeit-Von=00:00", "Zeit-Bis=00:00")
-        Assert.Contains("ZendaVia wurde gestartet", text)
-        Assert.DoesNotContain("Synchronisieren", text)
+        ' Outside a window that leaves out midnight, the single-pass start returns without a pass.
+        Dim aussen = If(Now.Hour < 12, "18", "06")
+        Dim start = Task.Run(Function() Pass("Zeit-Von=" & aussen & ":00", "Zeit-Bis=" & aussen & ":01"))
+        Assert.True(start.Wait(30000), "OnStart hangs")
+        Assert.Contains("ZendaVia wurde gestartet", start.Result)
+        Assert.DoesNotContain("Synchronisieren", start.Result)
+        ' Inside a window whose start lies after its end, the pass runs.
+        start = Task.Run(Function() Pass(If(Now.Hour < 12, {"Zeit-Von=23:00", "Zeit-Bis=12:30"}, {"Zeit-Von=11:30", "Zeit-Bis=01:00"})))
+        Assert.True(start.Wait(30000), "OnStart hangs")
+        Assert.Contains("Synchronisieren 2 Adressen", start.Result)
     End Sub
 
     <Fact>
