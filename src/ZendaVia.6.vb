@@ -93,7 +93,6 @@ Partial Public Class ZendaVia
                 Dim MailboxUser As String
                 Dim MailboxHost As String
                 Dim MailboxKey As String
-                Dim LastError As Exception
 
                 Try
                     ExService = New Microsoft.Exchange.WebServices.Data.ExchangeService()
@@ -115,8 +114,7 @@ Partial Public Class ZendaVia
                     If xDebug = True Then Logfill("Anmeldung an " & ExServer & " mit Mailbox " & MailboxUser & " vorbereitet (EWS)")
 
                 Catch ex As Exception
-                    LastError = ex
-                    Logfill("*** FEHLER *** " & LastError.ToString)
+                    Logfill("*** FEHLER *** " & ex.ToString)
                     Console.WriteLine("Verarbeite_DB - ende")
                     Return
                 End Try
@@ -125,16 +123,13 @@ Partial Public Class ZendaVia
 
                 Console.WriteLine("Zielordner = " & Flr)
 
-                Dim FolderError As Exception
-
                 Try
                     ContactFolder = Microsoft.Exchange.WebServices.Data.Folder.Bind(ExService, WellKnownFolderName.Contacts)
                     Dim FolderResults As Object = ExService.FindFolders(WellKnownFolderName.MsgFolderRoot, New FolderView(100))
                     For Each CurrentFolder As Object In FolderResults
                         Console.WriteLine(String.Format("Folder: {0}", CurrentFolder.DisplayName))
                     Next
-                Catch ex As Exception
-                    FolderError = ex
+                Catch
                     Logfill("Kontakte (Default): Keine persönliche Mailbox gefunden")
                 End Try
 
@@ -239,17 +234,15 @@ Partial Public Class ZendaVia
                             Dim ModifiedStamp As String
                             Try
                                 ModifiedStamp = Format(CurrentContact.LastModifiedTime, "yyyy.MM.dd HH:mm:ss")
-                            Catch exc As Exception
+                            Catch
 
                             End Try
 
                             Dim AddressStamp As String = Format(DateAdd(DateInterval.Second, -2, CurrentAddress.ADaeda), "yyyy.MM.dd HH:mm:ss")
 
-                            Dim PropertyError As Exception
                             Try
                                 CurrentContact.TryGetProperty(Of String)(AddressNumberProperty, UserOneValue)
-                            Catch exUu1 As Exception
-                                PropertyError = exUu1
+                            Catch
                                 UserOneValue = ""
                             End Try
 
@@ -433,10 +426,6 @@ Partial Public Class ZendaVia
 
 #Region "Kontakt in KONTAKTE-Ordner speichern/updaten/löschen"
 
-                                Dim ChangeError As Exception
-                                Dim DeleteError As Exception
-                                Dim StatusError As Exception
-
                                 If CurrentAddress.ADloek <> "*" Then
                                     If FirstRun = False Then Logfill("O chg - " & TargetContact.DisplayName & " (" & CurrentAddress.ADadnr & ")")
                                     Try
@@ -444,9 +433,8 @@ Partial Public Class ZendaVia
 
                                         If SyncAction = "UPD" Then TargetContact.Update(ConflictResolutionMode.AlwaysOverwrite)
                                         TargetContact.Load()
-                                    Catch ex66 As Exception
-                                        ChangeError = ex66
-                                        Logfill("O chg - Fehler: " & ChangeError.Message)
+                                    Catch ex As Exception
+                                        Logfill("O chg - Fehler: " & ex.Message)
                                     End Try
 
                                 Else
@@ -455,9 +443,8 @@ Partial Public Class ZendaVia
                                         Logfill("O del - " & TargetContact.DisplayName & " (" & CurrentAddress.ADadnr & ")")
                                         Try
                                             TargetContact.Delete(DeleteMode.MoveToDeletedItems)
-                                        Catch ex76 As Exception
-                                            DeleteError = ex76
-                                            Logfill("O del - Fehler: " & DeleteError.Message)
+                                        Catch ex As Exception
+                                            Logfill("O del - Fehler: " & ex.Message)
                                         End Try
                                     Else
 
@@ -468,9 +455,8 @@ Partial Public Class ZendaVia
                                             If SyncAction = "UPD" Then TargetContact.Update(ConflictResolutionMode.AlwaysOverwrite)
                                             CurrentAddress.ADaeda = TargetContact.LastModifiedTime
                                             CurrentAddress.Update_ADRESSE_aeda(CurrentAddress)
-                                        Catch ex67 As Exception
-                                            StatusError = ex67
-                                            Logfill("O (*) - Fehler: " & StatusError.Message)
+                                        Catch ex As Exception
+                                            Logfill("O (*) - Fehler: " & ex.Message)
                                         End Try
                                     End If
                                 End If
@@ -499,9 +485,6 @@ Partial Public Class ZendaVia
                             Dim PageOffset As Int32 = 0
                             Dim HasMorePages As Boolean = True
                             Dim PageResults As FindItemsResults(Of Item)
-                            Dim GetPropertyError As Exception
-                            Dim ContactError As Exception
-                            Dim PageError As Exception
                             Dim ExistingAddress As ADRESSE
                             Dim MatchedAddress As ADRESSE
 
@@ -523,8 +506,7 @@ Partial Public Class ZendaVia
 
                                         Try
                                             CurrentContact.TryGetProperty(Of String)(AddressNumberProperty, UserOneValue)
-                                        Catch exUu As Exception
-                                            GetPropertyError = exUu
+                                        Catch
                                             UserOneValue = ""
                                         End Try
 
@@ -590,13 +572,13 @@ Partial Public Class ZendaVia
                                                                 Try
                                                                     BirthdayFlag = .Birthday = #1/1/4501#
                                                                     If .Sensitivity > 0 And BirthdayFlag Then MatchedAddress.ADgebdatum = .Birthday
-                                                                Catch exgeb As Exception
+                                                                Catch
                                                                     MatchedAddress.ADgebdatum = Nothing
                                                                 End Try
 
                                                                 Try
                                                                     MatchedAddress.ADemail = IIf(.EmailAddresses(EmailAddressKey.EmailAddress1) Is Nothing, "", CheckDBNull(.EmailAddresses(EmailAddressKey.EmailAddress1).Address, enumObjectType.StrType))
-                                                                Catch exm As Exception
+                                                                Catch
                                                                     MatchedAddress.ADemail = ""
                                                                 End Try
 
@@ -684,9 +666,8 @@ Partial Public Class ZendaVia
                                                     End If
 
                                                 End If
-                                            Catch exC As Exception
-                                                ContactError = exC
-                                                Console.WriteLine("Fehler bei " & CurrentContact.DisplayName & vbCrLf & ContactError.ToString)
+                                            Catch ex As Exception
+                                                Console.WriteLine("Fehler bei " & CurrentContact.DisplayName & vbCrLf & ex.ToString)
                                             End Try
                                         End With
 
@@ -699,11 +680,10 @@ Partial Public Class ZendaVia
                                         Console.WriteLine("Page #{0}", PageView.Offset / 50)
                                     End If
 
-                                Catch exU As Exception
+                                Catch ex As Exception
 #Region "EWS-Suchfehler"
 
-                                    PageError = exU
-                                    Console.WriteLine("Error: {0}", PageError.Message)
+                                    Console.WriteLine("Error: {0}", ex.Message)
                                     HasMorePages = False
 #End Region
                                 End Try
@@ -757,8 +737,6 @@ Partial Public Class ZendaVia
                         Dim InboundUser As String
                         Dim InboundHost As String
                         Dim InboundKey As String
-                        Dim InboundConnectError As Exception
-                        Dim InboundProcessError As Exception
 
                         Try
 #Region "Anmelden an Exchange-Server API"
@@ -780,8 +758,7 @@ Partial Public Class ZendaVia
                             If xDebug = True Then Logfill("Anmeldung an " & ExServer & " mit Mailbox " & InboundUser & " vorbereitet (EWS)")
 #End Region
                         Catch ex As Exception
-                            InboundConnectError = ex
-                            Logfill("*** FEHLER *** " & InboundConnectError.ToString)
+                            Logfill("*** FEHLER *** " & ex.ToString)
                             Console.WriteLine("Verarbeite_DB - ende")
                             Return
                         End Try
@@ -801,8 +778,7 @@ Partial Public Class ZendaVia
                             Next
 
                         Catch ex As Exception
-                            InboundProcessError = ex
-                            Logfill("FEHLER bei Verarbeitung der Nachrichten." & vbCrLf & InboundProcessError.ToString)
+                            Logfill("FEHLER bei Verarbeitung der Nachrichten." & vbCrLf & ex.ToString)
                             Logfill("")
 
                             Try
@@ -855,8 +831,6 @@ Partial Public Class ZendaVia
                         Dim DefectUser As String
                         Dim DefectHost As String
                         Dim DefectKey As String
-                        Dim DefectConnectError As Exception
-                        Dim MailboxError As Exception
 
                         Try
 #Region "Anmelden an Exchange-Server API"
@@ -890,8 +864,7 @@ Partial Public Class ZendaVia
                             If xDebug = True Then Logfill("Anmeldung an " & ExServer & " mit Mailbox " & DefectUser & " vorbereitet (EWS)")
 #End Region
                         Catch ex As Exception
-                            DefectConnectError = ex
-                            Logfill("*** FEHLER *** " & DefectConnectError.ToString)
+                            Logfill("*** FEHLER *** " & ex.ToString)
                             Console.WriteLine("Verarbeite_DB - ende")
                             Return
                         End Try
@@ -929,7 +902,6 @@ Partial Public Class ZendaVia
                                 Dim DefectRecord As New MAENGEL
                                 Dim Project As New PROJEKT
                                 Dim Unit As New TOPS
-                                Dim XmlError As Exception
 
                                 For Each CurrentAttachment As Attachment In BoundMessage.Attachments
 
@@ -1077,9 +1049,8 @@ Partial Public Class ZendaVia
                                                 End If
                                             End With
 
-                                        Catch exkontn As Exception
+                                        Catch
                                             'Keinen (weiteren) Kontakt aus Email-Meldung zugeordnet
-                                            XmlError = exkontn
                                         End Try
 
 #End Region
@@ -1159,9 +1130,6 @@ Partial Public Class ZendaVia
                                         Dim StoreId As Long
                                         Dim EmlFileName As String
                                         Dim DocumentTarget As String
-                                        Dim EmlCopyError As Exception
-                                        Dim StoreInsertError As Exception
-                                        Dim CaseInsertError As Exception
 
                                         Try
 
@@ -1176,8 +1144,7 @@ Partial Public Class ZendaVia
                                             If EmlFileInfo.Exists = True Then EmlFileInfo.Delete()
 
                                         Catch ex As Exception
-                                            EmlCopyError = ex
-                                            Logfill("Fehler beim Kopieren der EML-Datei:" & vbCrLf & EmlCopyError.ToString)
+                                            Logfill("Fehler beim Kopieren der EML-Datei:" & vbCrLf & ex.ToString)
                                             Logfill("")
                                             Continue For
                                         End Try
@@ -1197,8 +1164,7 @@ Partial Public Class ZendaVia
                                                 Continue For
                                             End If
                                         Catch ex As Exception
-                                            StoreInsertError = ex
-                                            Logfill("Fehler bei Insert_SYSTORE" & vbCrLf & StoreInsertError.ToString)
+                                            Logfill("Fehler bei Insert_SYSTORE" & vbCrLf & ex.ToString)
                                             Logfill("")
                                             Continue For
                                         End Try
@@ -1218,8 +1184,7 @@ Partial Public Class ZendaVia
                                                 Continue For
                                             End If
                                         Catch ex As Exception
-                                            CaseInsertError = ex
-                                            Logfill("Fehler bei Insert_GFALL" & vbCrLf & CaseInsertError.ToString)
+                                            Logfill("Fehler bei Insert_GFALL" & vbCrLf & ex.ToString)
                                             Logfill("")
                                             A_BO.Geschäftsfall_löschen(BusinessCase.GFgfnummer, 0)
                                             Continue For
@@ -1227,7 +1192,6 @@ Partial Public Class ZendaVia
 
                                         If DefectRecord.MNGadnrEH <> 0 Then
                                             Dim PrimaryRoute As New GFALL_VTL
-                                            Dim PrimaryRouteError As Exception
                                             Try
                                                 PrimaryRoute.GFVgfnummer = BusinessCase.GFgfnummer
                                                 PrimaryRoute.GFVadnr = DefectRecord.MNGadnrEH
@@ -1241,8 +1205,7 @@ Partial Public Class ZendaVia
                                                     Continue For
                                                 End If
                                             Catch ex As Exception
-                                                PrimaryRouteError = ex
-                                                Logfill("Fehler bei Insert_GFALL_VTL" & vbCrLf & PrimaryRouteError.ToString)
+                                                Logfill("Fehler bei Insert_GFALL_VTL" & vbCrLf & ex.ToString)
                                                 A_BO.Geschäftsfall_löschen(BusinessCase.GFgfnummer, 0)
                                                 Continue For
                                             End Try
@@ -1250,7 +1213,6 @@ Partial Public Class ZendaVia
 
                                         If DefectRecord.MNGadnr2EH <> 0 Then
                                             Dim SecondaryRoute As New GFALL_VTL
-                                            Dim SecondaryRouteError As Exception
                                             Try
                                                 SecondaryRoute.GFVgfnummer = BusinessCase.GFgfnummer
                                                 SecondaryRoute.GFVadnr = DefectRecord.MNGadnr2EH
@@ -1264,8 +1226,7 @@ Partial Public Class ZendaVia
                                                     Continue For
                                                 End If
                                             Catch ex As Exception
-                                                SecondaryRouteError = ex
-                                                Logfill("Fehler bei Insert_GFALL_VTL" & vbCrLf & SecondaryRouteError.ToString)
+                                                Logfill("Fehler bei Insert_GFALL_VTL" & vbCrLf & ex.ToString)
                                                 A_BO.Geschäftsfall_löschen(BusinessCase.GFgfnummer, 0)
                                                 Continue For
                                             End Try
@@ -1352,16 +1313,13 @@ Partial Public Class ZendaVia
                                                 Smtp.EnableSsl = IIf(Programmoptionen.PARPC4.x1.Split("|")(2) = "J", True, False)
                                                 If Programmoptionen.PARPC4.x3 <> "" Then Smtp.Credentials = New System.Net.NetworkCredential(Programmoptionen.PARPC4.x3.Split("|")(1), Programmoptionen.PARPC4.x3.Split("|")(2))
 
-                                                Dim SendError As Exception
-
                                                 'Email senden
                                                 Try
                                                     Trace.WriteLine("Email senden " & OutgoingMail.To.ToString())
                                                     Smtp.Send(OutgoingMail)
 
                                                 Catch ex As Exception
-                                                    SendError = ex
-                                                    Logfill("Fehler beim Senden einer Mängelmeldung." & vbCrLf & SendError.ToString)
+                                                    Logfill("Fehler beim Senden einer Mängelmeldung." & vbCrLf & ex.ToString)
                                                 End Try
                                                 OutgoingMail.Dispose()
                                                 Smtp.Dispose()
@@ -1371,15 +1329,12 @@ Partial Public Class ZendaVia
 #End Region
                                         End If
 
-                                        Dim PropertyDeleteError As Exception
-
                                         'Nachricht aus Inbox löschen
                                         Try
                                             DefectMessage.IsRead = True
                                             DefectMessage.Delete(DeleteMode.MoveToDeletedItems)
                                         Catch ex As Exception
-                                            PropertyDeleteError = ex
-                                            Logfill("FEHLER: Mail konnte nicht gelöscht werden." & vbCrLf & PropertyDeleteError.ToString)
+                                            Logfill("FEHLER: Mail konnte nicht gelöscht werden." & vbCrLf & ex.ToString)
                                             Logfill("")
                                         End Try
 
@@ -1392,8 +1347,7 @@ Partial Public Class ZendaVia
 #End Region
 
                         Catch ex As Exception
-                            MailboxError = ex
-                            Logfill("FEHLER bei Verarbeitung der Nachrichten." & vbCrLf & MailboxError.ToString)
+                            Logfill("FEHLER bei Verarbeitung der Nachrichten." & vbCrLf & ex.ToString)
                             Logfill("")
 
                             Try
@@ -1414,16 +1368,14 @@ Partial Public Class ZendaVia
 
 #End Region
 
-        Catch ex_0 As Exception
-            Dim ProcessError As Exception = ex_0
-            Logfill("*** FEHLER *** User1Val = " & UserOneValue & " || " & ProcessError.ToString)
+        Catch ex As Exception
+            Logfill("*** FEHLER *** User1Val = " & UserOneValue & " || " & ex.ToString)
         Finally
-            Dim CloseError As Exception
             Try
                 If Not gCnn Is Nothing Then gCnn.Close()
-            Catch pueX As Exception
-                CloseError = pueX
-                Logfill("FEHLER: Schliessen der Datenbank " & DB & ": " & CloseError.ToString())
+            Catch ex As Exception
+                Logfill("FEHLER: Schliessen der Datenbank " & DB & ": " & ex.ToString())
+
             End Try
             ContactFolder = Nothing
 
