@@ -58,11 +58,11 @@ Partial Public Class ZendaVia
 
 #Region "Connect to Pelvetor Database"
 
-            Dim MailboxParts As String() = DB.Split("|")
+            Dim DatabaseParts As String() = DB.Split("|")
 
-            If MailboxParts.Length = 2 Then
-                gSQLserver = MailboxParts(0)
-                Database.Connect(MailboxParts(1), "S")
+            If DatabaseParts.Length = 2 Then
+                gSQLserver = DatabaseParts(0)
+                Database.Connect(DatabaseParts(1), "S")
             Else
                 Database.Connect(DB, "A")
             End If
@@ -91,14 +91,14 @@ Partial Public Class ZendaVia
 #Region "Anmelden an Exchange-Server/365 API"
 
                 Dim MailboxUser As String
-                Dim MailboxHost As String
+                Dim MailboxName As String
                 Dim MailboxKey As String
 
                 Try
                     ExService = New Microsoft.Exchange.WebServices.Data.ExchangeService()
 
                     MailboxUser = nMailbox.Split("|")(0)
-                    MailboxHost = nMailbox.Split("|")(1)
+                    MailboxName = nMailbox.Split("|")(1)
                     MailboxKey = nMailbox.Split("|")(2)
 
                     System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(sender, certificate, chain, policyErrors) policyErrors = SslPolicyErrors.None
@@ -735,14 +735,14 @@ Partial Public Class ZendaVia
                     If TodayText >= StartText And TodayText <= EndText And InboundCampaign.KPmail <> "" Then
 
                         Dim InboundUser As String
-                        Dim InboundHost As String
+                        Dim InboundName As String
                         Dim InboundKey As String
 
                         Try
 #Region "Anmelden an Exchange-Server API"
                             ExService = New Microsoft.Exchange.WebServices.Data.ExchangeService()
                             InboundUser = InboundCampaign.KPmail.Split("|")(0)
-                            InboundHost = InboundCampaign.KPmail.Split("|")(1)
+                            InboundName = InboundCampaign.KPmail.Split("|")(1)
                             InboundKey = InboundCampaign.KPmail.Split("|")(2)
 
                             System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(sender, certificate, chain, policyErrors) policyErrors = SslPolicyErrors.None
@@ -802,43 +802,43 @@ Partial Public Class ZendaVia
 
 #Region "Verarbeiten der Mängelmeldungen"
 
-            Dim ManagerParameter As New Parameter
-            ManagerParameter.Code_lesen("*PAR", "MNG")
+            Dim DefectParameter As New Parameter
+            DefectParameter.Code_lesen("*PAR", "MNG")
 
-            If ManagerParameter.z1 > 0 Then
+            If DefectParameter.z1 > 0 Then
 
                 If Len(Trim(nFilePath)) > 0 Then
                     gFilePath = nFilePath
                 End If
 
-                Dim ManagerCampaigns As New KAMPListe
-                ManagerCampaigns = New KAMPListe
-                ManagerCampaigns.Load_KAMP_Liste("", "WHERE KPinout='M'")
-                For LoopIndex = 1 To ManagerCampaigns.Count_KAMP
+                Dim DefectCampaigns As New KAMPListe
 
-                    Dim ManagerCampaign As New KAMP
-                    ManagerCampaign = ManagerCampaigns.Get_KAMP(LoopIndex)
+                DefectCampaigns.Load_KAMP_Liste("", "WHERE KPinout='M'")
+                For LoopIndex = 1 To DefectCampaigns.Count_KAMP
 
-                    Dim ManagerToday, ManagerStart, ManagerEnd As String
+                    Dim DefectCampaign As New KAMP
+                    DefectCampaign = DefectCampaigns.Get_KAMP(LoopIndex)
 
-                    ManagerToday = Now.ToString("#yyyy/MM/dd#", DateTimeFormatInfo.InvariantInfo)
-                    ManagerStart = ManagerCampaign.KPdatvon.ToString("#yyyy/MM/dd#", DateTimeFormatInfo.InvariantInfo)
-                    ManagerEnd = ManagerCampaign.KPdatbis.ToString("#yyyy/MM/dd#", DateTimeFormatInfo.InvariantInfo)
+                    Dim DefectToday, DefectStart, DefectEnd As String
 
-                    If ManagerToday >= ManagerStart And ManagerToday <= ManagerEnd And ManagerCampaign.KPmail <> "" Then
+                    DefectToday = Now.ToString("#yyyy/MM/dd#", DateTimeFormatInfo.InvariantInfo)
+                    DefectStart = DefectCampaign.KPdatvon.ToString("#yyyy/MM/dd#", DateTimeFormatInfo.InvariantInfo)
+                    DefectEnd = DefectCampaign.KPdatbis.ToString("#yyyy/MM/dd#", DateTimeFormatInfo.InvariantInfo)
+
+                    If DefectToday >= DefectStart And DefectToday <= DefectEnd And DefectCampaign.KPmail <> "" Then
 
                         Dim DefectAuthResult As Object
                         Dim DefectUser As String
-                        Dim DefectHost As String
+                        Dim DefectName As String
                         Dim DefectKey As String
 
                         Try
 #Region "Anmelden an Exchange-Server API"
-                            If ManagerCampaign.KPappid <> "" Then
+                            If DefectCampaign.KPappid <> "" Then
 
                                 'Anmeldungsvariablen aus Hauptvariablen überschreiben je App
                                 'Diese App enthält die nötigen Berechtigungen
-                                ClientApp = ConfidentialClientApplicationBuilder.Create(ManagerCampaign.KPappid).WithClientSecret(ManagerCampaign.KPclient).WithTenantId(ManagerCampaign.KPtenant).Build()
+                                ClientApp = ConfidentialClientApplicationBuilder.Create(DefectCampaign.KPappid).WithClientSecret(DefectCampaign.KPclient).WithTenantId(DefectCampaign.KPtenant).Build()
                                 Scopes = {"https://outlook.office365.com/.default"}
                                 DefectAuthResult = ClientApp.AcquireTokenForClient(Scopes)
 
@@ -847,9 +847,9 @@ Partial Public Class ZendaVia
                             End If
 
                             ExService = New Microsoft.Exchange.WebServices.Data.ExchangeService()
-                            DefectUser = ManagerCampaign.KPmail.Split("|")(0)
-                            DefectHost = ManagerCampaign.KPmail.Split("|")(1)
-                            DefectKey = ManagerCampaign.KPmail.Split("|")(2)
+                            DefectUser = DefectCampaign.KPmail.Split("|")(0)
+                            DefectName = DefectCampaign.KPmail.Split("|")(1)
+                            DefectKey = DefectCampaign.KPmail.Split("|")(2)
 
                             System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(sender, certificate, chain, policyErrors) policyErrors = SslPolicyErrors.None
                             ExService.UseDefaultCredentials = False
@@ -880,7 +880,7 @@ Partial Public Class ZendaVia
                             DefectResults = ExService.FindItems(WellKnownFolderName.Inbox, DefectFilter, New ItemView(100))
 
                             If DefectResults.TotalCount > 0 Then
-                                Logfill(DefectResults.TotalCount & " neue Mängelmeldungen für " & ManagerCampaign.KPmail.Split("|")(0))
+                                Logfill(DefectResults.TotalCount & " neue Mängelmeldungen für " & DefectCampaign.KPmail.Split("|")(0))
                             End If
 
                             For Each DefectMessage As EmailMessage In DefectResults
@@ -994,7 +994,7 @@ Partial Public Class ZendaVia
                                                     Catch
                                                     End Try 'kontakt.email
 
-                                                    If ManagerParameter.z1 = 2 And DefectRecord.MNGadnr = 0 Then
+                                                    If DefectParameter.z1 = 2 And DefectRecord.MNGadnr = 0 Then
 
                                                         Dim NewAddress As New ADRESSE
 
