@@ -302,7 +302,7 @@ Partial Public Class ZendaVia
 
                                 TargetContact.Birthday = New System.Nullable(Of DateTime)()
 
-                                If TargetContact.Sensitivity > 0 And CurrentAddress.ADgebdatum > #1/1/1900# Then
+                                If TargetContact.Sensitivity > Sensitivity.Normal And CurrentAddress.ADgebdatum > #1/1/1900# Then
                                     TargetContact.Birthday = CurrentAddress.ADgebdatum
                                 End If
 
@@ -490,8 +490,6 @@ Partial Public Class ZendaVia
 
                             Console.WriteLine("oContacts.Items.Count = " & ContactFolder.TotalCount)
 
-                            PageOffset = 0
-                            HasMorePages = True
                             PageView = New ItemView(50, PageOffset) '50 Elemente je Page
                             PageView.PropertySet = SyncPropertySet
 
@@ -528,9 +526,7 @@ Partial Public Class ZendaVia
                                                             .Load()
                                                             ExistingAddress = New ADRESSE
                                                             ExistingAddress = ADRESSE.Read_ADRESSE(UserOneValue, False)
-                                                            If ExistingAddress Is Nothing Then
-
-                                                            Else
+                                                            If Not ExistingAddress Is Nothing Then
                                                                 ExistingAddress.ADaeda = .LastModifiedTime
                                                                 ExistingAddress.Update_ADRESSE_aeda(ExistingAddress)
                                                                 Synch_GRUPPE(UserOneValue, nGruppe)
@@ -554,8 +550,7 @@ Partial Public Class ZendaVia
                                                                 .Load()
                                                                 MatchedAddress = New ADRESSE
                                                                 MatchedAddress = ADRESSE.Read_ADRESSE(UserOneValue, False)
-                                                                If MatchedAddress Is Nothing Then
-                                                                Else
+                                                                If Not MatchedAddress Is Nothing Then
                                                                     MatchedAddress.ADaeda = .LastModifiedTime
                                                                     MatchedAddress.Update_ADRESSE_aeda(MatchedAddress)
                                                                     Synch_GRUPPE(MatchedAddress.ADadnr, nGruppe)
@@ -568,10 +563,8 @@ Partial Public Class ZendaVia
                                                                 MatchedAddress.ADznf1 = CheckDBNull(.Surname, enumObjectType.StrType)
                                                                 MatchedAddress.ADvnf2 = CheckDBNull(.GivenName, enumObjectType.StrType)
 
-                                                                Dim BirthdayFlag As Boolean?
                                                                 Try
-                                                                    BirthdayFlag = .Birthday = #1/1/4501#
-                                                                    If .Sensitivity > 0 And BirthdayFlag Then MatchedAddress.ADgebdatum = .Birthday
+                                                                    If .Birthday = #1/1/4501# And .Sensitivity > Sensitivity.Normal Then MatchedAddress.ADgebdatum = .Birthday
                                                                 Catch
                                                                     MatchedAddress.ADgebdatum = Nothing
                                                                 End Try
@@ -1061,8 +1054,7 @@ Partial Public Class ZendaVia
 
                                 Next
 
-                                If ProjectNumber = 0 Then
-                                Else
+                                If ProjectNumber <> 0 Then
 #Region "Projekt erkannt"
 
                                     If Not DefectRecord.Insert_MAENGEL(DefectRecord) Then
@@ -1258,19 +1250,15 @@ Partial Public Class ZendaVia
 
 #End Region
 
-                                        If Template.CTPtxt1 = "" Then
-
-                                        Else
+                                        If Template.CTPtxt1 <> "" Then
 
                                             'Mailvorlage found
 
-#Region "Mailsenden - GBO.GBO_GLOBAL.PARPC4"
+#Region "Mailsenden - Programmoptionen.PARPC4"
 
                                             Trace.WriteLine("MNG-To " & vbTab & ReporterEmail & " / " & ContactEmail)
 
-                                            If ReporterEmail = "" And ContactEmail = "" Then
-
-                                            Else
+                                            If ReporterEmail <> "" Or ContactEmail <> "" Then
 
                                                 Dim TemplateMessage As New MsgReader.Outlook.Storage.Message(nDokPath & "\" & Template.CTPtxt1, FileAccess.Read)
                                                 Trace.WriteLine("Template geladen: " & nDokPath & "\" & Template.CTPtxt1)
