@@ -253,61 +253,59 @@ Partial Public Class ZendaVia
                                     Logfill(CurrentAddress.ADsube & " | " & ModifiedStamp & " < " & AddressStamp & " | User1=" & UserOneValue)
                                 End If
 
-                                Dim TargetContact As Contact
-                                TargetContact = CurrentContact
                                 Dim AddressEntry As New Microsoft.Exchange.WebServices.Data.PhysicalAddressEntry
 
-                                TargetContact.EmailAddresses(EmailAddressKey.EmailAddress1) = Nothing
-                                TargetContact.EmailAddresses(EmailAddressKey.EmailAddress2) = Nothing
-                                TargetContact.EmailAddresses(EmailAddressKey.EmailAddress3) = Nothing
+                                CurrentContact.EmailAddresses(EmailAddressKey.EmailAddress1) = Nothing
+                                CurrentContact.EmailAddresses(EmailAddressKey.EmailAddress2) = Nothing
+                                CurrentContact.EmailAddresses(EmailAddressKey.EmailAddress3) = Nothing
 
-                                TargetContact.SetExtendedProperty(AddressNumberProperty, CurrentAddress.ADadnr.ToString)
+                                CurrentContact.SetExtendedProperty(AddressNumberProperty, CurrentAddress.ADadnr.ToString)
 
-                                TargetContact.Surname = Trim(CurrentAddress.ADznf1)
-                                TargetContact.GivenName = Trim(CurrentAddress.ADvnf2)
+                                CurrentContact.Surname = Trim(CurrentAddress.ADznf1)
+                                CurrentContact.GivenName = Trim(CurrentAddress.ADvnf2)
 
                                 If CurrentAddress.ADtitel <> "0" Then
-                                    TargetContact.SetExtendedProperty(TitleProperty, A_BO.LadeCodebezeichnung("TITEL", CurrentAddress.ADtitel, "A"))
-                                    TargetContact.DisplayName = A_BO.LadeCodebezeichnung("TITEL", CurrentAddress.ADtitel, "A") & " " & TargetContact.GivenName & " " & TargetContact.Surname
+                                    CurrentContact.SetExtendedProperty(TitleProperty, A_BO.LadeCodebezeichnung("TITEL", CurrentAddress.ADtitel, "A"))
+                                    CurrentContact.DisplayName = A_BO.LadeCodebezeichnung("TITEL", CurrentAddress.ADtitel, "A") & " " & CurrentContact.GivenName & " " & CurrentContact.Surname
                                 Else
                                     Try
-                                        TargetContact.RemoveExtendedProperty(TitleProperty)
+                                        CurrentContact.RemoveExtendedProperty(TitleProperty)
                                     Catch
                                     End Try
-                                    TargetContact.DisplayName = Trim(TargetContact.GivenName & " " & TargetContact.Surname)
+                                    CurrentContact.DisplayName = Trim(CurrentContact.GivenName & " " & CurrentContact.Surname)
                                 End If
 
                                 If CurrentAddress.ADtitelB <> "0" Then
-                                    TargetContact.SetExtendedProperty(TitleBProperty, A_BO.LadeCodebezeichnung("TITELB", CurrentAddress.ADtitelB, "A"))
+                                    CurrentContact.SetExtendedProperty(TitleBProperty, A_BO.LadeCodebezeichnung("TITELB", CurrentAddress.ADtitelB, "A"))
                                 Else
                                     Try
-                                        TargetContact.RemoveExtendedProperty(TitleBProperty)
+                                        CurrentContact.RemoveExtendedProperty(TitleBProperty)
                                     Catch
                                     End Try
                                 End If
 
-                                TargetContact.CompanyName = IIf(Len(Trim(CurrentAddress._ADsube)) > 0, CurrentAddress._ADsube, Nothing)
+                                CurrentContact.CompanyName = IIf(Len(Trim(CurrentAddress._ADsube)) > 0, CurrentAddress._ADsube, Nothing)
 
-                                TargetContact.FileAsMapping = FileAsMapping.SurnameCommaGivenName
+                                CurrentContact.FileAsMapping = FileAsMapping.SurnameCommaGivenName
 
                                 If Len(CurrentAddress.ADbemerkung) > 0 Then
-                                    TargetContact.SetExtendedProperty(RemarkProperty, CurrentAddress.ADbemerkung.ToString)
+                                    CurrentContact.SetExtendedProperty(RemarkProperty, CurrentAddress.ADbemerkung.ToString)
                                 Else
                                     Try
-                                        TargetContact.RemoveExtendedProperty(RemarkProperty)
+                                        CurrentContact.RemoveExtendedProperty(RemarkProperty)
                                     Catch
 
                                     End Try
                                 End If
 
-                                TargetContact.Birthday = New System.Nullable(Of DateTime)()
+                                CurrentContact.Birthday = New System.Nullable(Of DateTime)()
 
-                                If TargetContact.Sensitivity > Sensitivity.Normal And CurrentAddress.ADgebdatum > #1/1/1900# Then
-                                    TargetContact.Birthday = CurrentAddress.ADgebdatum
+                                If CurrentContact.Sensitivity > Sensitivity.Normal And CurrentAddress.ADgebdatum > #1/1/1900# Then
+                                    CurrentContact.Birthday = CurrentAddress.ADgebdatum
                                 End If
 
                                 If Len(CurrentAddress.ADemail) > 0 Then
-                                    TargetContact.EmailAddresses(EmailAddressKey.EmailAddress1) = New EmailAddress(TargetContact.DisplayName & " (" & Trim(CurrentAddress.ADemail) & ")", CurrentAddress.ADemail)
+                                    CurrentContact.EmailAddresses(EmailAddressKey.EmailAddress1) = New EmailAddress(CurrentContact.DisplayName & " (" & Trim(CurrentAddress.ADemail) & ")", CurrentAddress.ADemail)
                                 End If
 
                                 If InfoType = "ALL" Then
@@ -318,7 +316,7 @@ Partial Public Class ZendaVia
 
                                         If SyncAction = "UPD" Then
                                             Try
-                                                AddressEntry = TargetContact.PhysicalAddresses(PhysicalAddressKey.Home)
+                                                AddressEntry = CurrentContact.PhysicalAddresses(PhysicalAddressKey.Home)
                                             Catch
                                             End Try
                                         End If
@@ -327,15 +325,15 @@ Partial Public Class ZendaVia
                                         AddressEntry.PostalCode = IIf(Len(CurrentAddress.ADplz) > 0, CurrentAddress.ADplz, Nothing)
                                         AddressEntry.City = IIf(Len(CurrentAddress.ADort) > 0, CurrentAddress.ADort, Nothing)
                                         If (AddressEntry.Street & AddressEntry.CountryOrRegion & AddressEntry.PostalCode & AddressEntry.City).Length > 0 Then
-                                            TargetContact.PhysicalAddresses(PhysicalAddressKey.Home) = AddressEntry
+                                            CurrentContact.PhysicalAddresses(PhysicalAddressKey.Home) = AddressEntry
                                         Else
-                                            TargetContact.PhysicalAddresses(PhysicalAddressKey.Home) = Nothing
+                                            CurrentContact.PhysicalAddresses(PhysicalAddressKey.Home) = Nothing
                                         End If
 
                                         AddressEntry = New Microsoft.Exchange.WebServices.Data.PhysicalAddressEntry
                                         If SyncAction = "UPD" Then
                                             Try
-                                                AddressEntry = TargetContact.PhysicalAddresses(PhysicalAddressKey.Business)
+                                                AddressEntry = CurrentContact.PhysicalAddresses(PhysicalAddressKey.Business)
                                             Catch
                                             End Try
                                         End If
@@ -344,15 +342,15 @@ Partial Public Class ZendaVia
                                         AddressEntry.PostalCode = IIf(Len(CurrentAddress._ADplz) > 0, CurrentAddress._ADplz, Nothing)
                                         AddressEntry.City = IIf(Len(CurrentAddress._ADort) > 0, CurrentAddress._ADort, Nothing)
                                         If (AddressEntry.Street & AddressEntry.CountryOrRegion & AddressEntry.PostalCode & AddressEntry.City).Length > 0 Then
-                                            TargetContact.PhysicalAddresses(PhysicalAddressKey.Business) = AddressEntry
+                                            CurrentContact.PhysicalAddresses(PhysicalAddressKey.Business) = AddressEntry
                                         Else
-                                            TargetContact.PhysicalAddresses(PhysicalAddressKey.Business) = Nothing
+                                            CurrentContact.PhysicalAddresses(PhysicalAddressKey.Business) = Nothing
                                         End If
                                     Else
                                         AddressEntry = New Microsoft.Exchange.WebServices.Data.PhysicalAddressEntry
                                         If SyncAction = "UPD" Then
                                             Try
-                                                AddressEntry = TargetContact.PhysicalAddresses(PhysicalAddressKey.Business)
+                                                AddressEntry = CurrentContact.PhysicalAddresses(PhysicalAddressKey.Business)
                                             Catch
                                             End Try
                                         End If
@@ -361,21 +359,21 @@ Partial Public Class ZendaVia
                                         AddressEntry.PostalCode = IIf(Len(CurrentAddress.ADplz) > 0, CurrentAddress.ADplz, Nothing)
                                         AddressEntry.City = IIf(Len(CurrentAddress.ADort) > 0, CurrentAddress.ADort, Nothing)
                                         If (AddressEntry.Street & AddressEntry.CountryOrRegion & AddressEntry.PostalCode & AddressEntry.City).Length > 0 Then
-                                            TargetContact.PhysicalAddresses(PhysicalAddressKey.Business) = AddressEntry
+                                            CurrentContact.PhysicalAddresses(PhysicalAddressKey.Business) = AddressEntry
                                         Else
-                                            TargetContact.PhysicalAddresses(PhysicalAddressKey.Business) = Nothing
+                                            CurrentContact.PhysicalAddresses(PhysicalAddressKey.Business) = Nothing
                                         End If
                                     End If
-                                    TargetContact.PhoneNumbers(PhoneNumberKey.HomePhone) = IIf(Len(CurrentAddress.ADtelp) > 0, CurrentAddress.ADtelp, Nothing)
-                                    TargetContact.PhoneNumbers(PhoneNumberKey.HomeFax) = IIf(Len(CurrentAddress.ADfaxp) > 0, CurrentAddress.ADfaxp, Nothing)
-                                    TargetContact.PhoneNumbers(PhoneNumberKey.MobilePhone) = Nothing
-                                    TargetContact.PhoneNumbers(PhoneNumberKey.HomePhone2) = IIf(Len(CurrentAddress.ADmobil1) > 0, CurrentAddress.ADmobil1, Nothing)
-                                    TargetContact.PhoneNumbers(PhoneNumberKey.BusinessPhone) = IIf(Len(CurrentAddress.ADtelf) > 0, CurrentAddress.ADtelf, Nothing)
-                                    TargetContact.PhoneNumbers(PhoneNumberKey.BusinessFax) = IIf(Len(CurrentAddress.ADfaxf) > 0, CurrentAddress.ADfaxf, Nothing)
-                                    TargetContact.PhoneNumbers(PhoneNumberKey.BusinessPhone2) = Nothing
+                                    CurrentContact.PhoneNumbers(PhoneNumberKey.HomePhone) = IIf(Len(CurrentAddress.ADtelp) > 0, CurrentAddress.ADtelp, Nothing)
+                                    CurrentContact.PhoneNumbers(PhoneNumberKey.HomeFax) = IIf(Len(CurrentAddress.ADfaxp) > 0, CurrentAddress.ADfaxp, Nothing)
+                                    CurrentContact.PhoneNumbers(PhoneNumberKey.MobilePhone) = Nothing
+                                    CurrentContact.PhoneNumbers(PhoneNumberKey.HomePhone2) = IIf(Len(CurrentAddress.ADmobil1) > 0, CurrentAddress.ADmobil1, Nothing)
+                                    CurrentContact.PhoneNumbers(PhoneNumberKey.BusinessPhone) = IIf(Len(CurrentAddress.ADtelf) > 0, CurrentAddress.ADtelf, Nothing)
+                                    CurrentContact.PhoneNumbers(PhoneNumberKey.BusinessFax) = IIf(Len(CurrentAddress.ADfaxf) > 0, CurrentAddress.ADfaxf, Nothing)
+                                    CurrentContact.PhoneNumbers(PhoneNumberKey.BusinessPhone2) = Nothing
 
                                     If CurrentAddress.ADmobil2 <> CurrentAddress._ADmobil2 Then
-                                        TargetContact.PhoneNumbers(PhoneNumberKey.MobilePhone) = IIf(Len(CurrentAddress.ADmobil2) > 0, CurrentAddress.ADmobil2, Nothing)
+                                        CurrentContact.PhoneNumbers(PhoneNumberKey.MobilePhone) = IIf(Len(CurrentAddress.ADmobil2) > 0, CurrentAddress.ADmobil2, Nothing)
                                     End If
 
                                 End If
@@ -396,26 +394,26 @@ Partial Public Class ZendaVia
                                         ContactInfo = ContactInfoList.Get_AD_CI(LoopIndex)
 
                                         If ContactInfo.ACIart = "003" Then
-                                            TargetContact.EmailAddresses(EmailAddressKey.EmailAddress2) = IIf(Len(ContactInfo.ACIkontakt) > 0, New EmailAddress(TargetContact.DisplayName & " (" & Trim(ContactInfo.ACIkontakt) & ")", ContactInfo.ACIkontakt), Nothing)
+                                            CurrentContact.EmailAddresses(EmailAddressKey.EmailAddress2) = IIf(Len(ContactInfo.ACIkontakt) > 0, New EmailAddress(CurrentContact.DisplayName & " (" & Trim(ContactInfo.ACIkontakt) & ")", ContactInfo.ACIkontakt), Nothing)
                                         End If
 
                                         If ContactInfo.ACIart = "004" Then
-                                            TargetContact.EmailAddresses(EmailAddressKey.EmailAddress3) = IIf(Len(ContactInfo.ACIkontakt) > 0, New EmailAddress(TargetContact.DisplayName & " (" & Trim(ContactInfo.ACIkontakt) & ")", ContactInfo.ACIkontakt), Nothing)
+                                            CurrentContact.EmailAddresses(EmailAddressKey.EmailAddress3) = IIf(Len(ContactInfo.ACIkontakt) > 0, New EmailAddress(CurrentContact.DisplayName & " (" & Trim(ContactInfo.ACIkontakt) & ")", ContactInfo.ACIkontakt), Nothing)
                                         End If
 
                                         If InfoType = "ALL" Then
 
                                             '001 Telefon Geschäft
                                             If ContactInfo.ACIart = "001" Then
-                                                TargetContact.PhoneNumbers(PhoneNumberKey.OtherTelephone) = IIf(Len(ContactInfo.ACIkontakt) > 0, ContactInfo.ACIkontakt, Nothing)
+                                                CurrentContact.PhoneNumbers(PhoneNumberKey.OtherTelephone) = IIf(Len(ContactInfo.ACIkontakt) > 0, ContactInfo.ACIkontakt, Nothing)
                                             End If
                                             '002 Fax Geschäft
                                             If ContactInfo.ACIart = "002" Then
-                                                TargetContact.PhoneNumbers(PhoneNumberKey.CarPhone) = IIf(Len(ContactInfo.ACIkontakt) > 0, ContactInfo.ACIkontakt, Nothing)
+                                                CurrentContact.PhoneNumbers(PhoneNumberKey.CarPhone) = IIf(Len(ContactInfo.ACIkontakt) > 0, ContactInfo.ACIkontakt, Nothing)
                                             End If
                                             '006 Webseite
                                             If ContactInfo.ACIart = "006" Then
-                                                TargetContact.PhoneNumbers(PhoneNumberKey.CompanyMainPhone) = IIf(Len(ContactInfo.ACIkontakt) > 0, ContactInfo.ACIkontakt, Nothing)
+                                                CurrentContact.PhoneNumbers(PhoneNumberKey.CompanyMainPhone) = IIf(Len(ContactInfo.ACIkontakt) > 0, ContactInfo.ACIkontakt, Nothing)
                                             End If
 
                                         End If
@@ -427,12 +425,12 @@ Partial Public Class ZendaVia
 #Region "Kontakt in KONTAKTE-Ordner speichern/updaten/löschen"
 
                                 If CurrentAddress.ADloek <> "*" Then
-                                    If FirstRun = False Then Logfill("O chg - " & TargetContact.DisplayName & " (" & CurrentAddress.ADadnr & ")")
+                                    If FirstRun = False Then Logfill("O chg - " & CurrentContact.DisplayName & " (" & CurrentAddress.ADadnr & ")")
                                     Try
-                                        If SyncAction = "NEW" Then TargetContact.Save(ContactFolder.Id)
+                                        If SyncAction = "NEW" Then CurrentContact.Save(ContactFolder.Id)
 
-                                        If SyncAction = "UPD" Then TargetContact.Update(ConflictResolutionMode.AlwaysOverwrite)
-                                        TargetContact.Load()
+                                        If SyncAction = "UPD" Then CurrentContact.Update(ConflictResolutionMode.AlwaysOverwrite)
+                                        CurrentContact.Load()
                                     Catch ex As Exception
                                         Logfill("O chg - Fehler: " & ex.Message)
                                     End Try
@@ -440,20 +438,20 @@ Partial Public Class ZendaVia
                                 Else
 
                                     If nDirection <> "Both" Then
-                                        Logfill("O del - " & TargetContact.DisplayName & " (" & CurrentAddress.ADadnr & ")")
+                                        Logfill("O del - " & CurrentContact.DisplayName & " (" & CurrentAddress.ADadnr & ")")
                                         Try
-                                            TargetContact.Delete(DeleteMode.MoveToDeletedItems)
+                                            CurrentContact.Delete(DeleteMode.MoveToDeletedItems)
                                         Catch ex As Exception
                                             Logfill("O del - Fehler: " & ex.Message)
                                         End Try
                                     Else
 
-                                        If FirstRun = False Then Logfill("O (*) - " & TargetContact.DisplayName & " (" & CurrentAddress.ADadnr & ")")
+                                        If FirstRun = False Then Logfill("O (*) - " & CurrentContact.DisplayName & " (" & CurrentAddress.ADadnr & ")")
                                         Try
-                                            TargetContact.Sensitivity = Sensitivity.Personal
-                                            If SyncAction = "NEW" Then TargetContact.Save(ContactFolder.Id)
-                                            If SyncAction = "UPD" Then TargetContact.Update(ConflictResolutionMode.AlwaysOverwrite)
-                                            CurrentAddress.ADaeda = TargetContact.LastModifiedTime
+                                            CurrentContact.Sensitivity = Sensitivity.Personal
+                                            If SyncAction = "NEW" Then CurrentContact.Save(ContactFolder.Id)
+                                            If SyncAction = "UPD" Then CurrentContact.Update(ConflictResolutionMode.AlwaysOverwrite)
+                                            CurrentAddress.ADaeda = CurrentContact.LastModifiedTime
                                             CurrentAddress.Update_ADRESSE_aeda(CurrentAddress)
                                         Catch ex As Exception
                                             Logfill("O (*) - Fehler: " & ex.Message)
@@ -462,7 +460,6 @@ Partial Public Class ZendaVia
                                 End If
 #End Region
 
-                                TargetContact = Nothing
 #End Region
 
                             Else
