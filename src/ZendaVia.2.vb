@@ -26,7 +26,7 @@ Partial Public Class ZendaVia
 
         ' Declare Variables *****************************************************************************************************
 
-        Dim i, j, xCount As Long
+        Dim i, j As Long
 
         ' Verbindung zu SQL
         Dim xCnn As New GCON.dbConnection
@@ -40,7 +40,7 @@ Partial Public Class ZendaVia
         Dim FilterProp_Entry As New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(DefaultExtendedPropertySet.Address, 32847, MapiPropertyType.String)
         Dim FilterProp_Anrede As New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(14917, MapiPropertyType.String)
         Dim FilterProp_TitelB As New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(14853, MapiPropertyType.String)
-        Dim FilterProp_OfVo As New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(4096, MapiPropertyType.String)
+        Dim FilterProp_Bemerkung As New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(4096, MapiPropertyType.String)
 
         Dim FilterProps As Microsoft.Exchange.WebServices.Data.PropertySet
         Dim items As Microsoft.Exchange.WebServices.Data.FindItemsResults(Of Item)
@@ -49,12 +49,12 @@ Partial Public Class ZendaVia
         ' Extended properties are returned only when they are requested in the property set.
         ' Without this set, TryGetProperty would find no address number, title or note on the
         ' found items.
-        FilterProps = New Microsoft.Exchange.WebServices.Data.PropertySet(BasePropertySet.FirstClassProperties, New PropertyDefinitionBase() {FilterProp_OfVo, FilterProp_Entry, FilterProp_Anrede, FilterProp_TitelB})
+        FilterProps = New Microsoft.Exchange.WebServices.Data.PropertySet(BasePropertySet.FirstClassProperties, New PropertyDefinitionBase() {FilterProp_Bemerkung, FilterProp_Entry, FilterProp_Anrede, FilterProp_TitelB})
         FilterProps.RequestedBodyType = BodyType.Text
 
         Logfill("")
 
-        Dim strFirstName, strLongName, strLastName As String
+        Dim strUser, strName, strPass As String
 
         Try
             If nMailbox <> "" Then
@@ -63,18 +63,18 @@ Partial Public Class ZendaVia
 
                 ' nMailbox must have at least three "|" parts: part 0 is the user and part 2 the
                 ' password. Fewer parts throw, and the Catch logs the error and leaves the method.
-                strFirstName = nMailbox.Split("|")(0)
-                strLongName = nMailbox.Split("|")(1)
-                strLastName = nMailbox.Split("|")(2)
+                strUser = nMailbox.Split("|")(0)
+                strName = nMailbox.Split("|")(1)
+                strPass = nMailbox.Split("|")(2)
 
                 '----- Normal Credentials -----------------------
 
                 ServicePointManager.ServerCertificateValidationCallback = Function(sender, certificate, chain, errors) errors = SslPolicyErrors.None
                 ExService.UseDefaultCredentials = False
-                ExService.Credentials = New WebCredentials(strFirstName, strLastName)
+                ExService.Credentials = New WebCredentials(strUser, strPass)
                 ExService.Url = New Uri(ExServer)
 
-                Logfill("Anmeldung an " & ExServer & " mit Mailbox " & strFirstName & " vorbereitet (EWS)")
+                Logfill("Anmeldung an " & ExServer & " mit Mailbox " & strUser & " vorbereitet (EWS)")
             End If
         Catch ex As Exception
             Logfill("*** FEHLER *** " & ex.ToString)
@@ -115,12 +115,12 @@ Partial Public Class ZendaVia
                 End If
 
                 ' Connect to the SQL Database
-                Dim v2 = DB.Split("|")
+                Dim xDBparts = DB.Split("|")
                 ' "server|database" sets the global server and connects in mode "S". Any other
                 ' value is passed whole in mode "A".
-                If v2.Length = 2 Then
-                    GCON.syKonstanten.gSQLserver = v2(0)
-                    xCnn.Connect(v2(1), "S")
+                If xDBparts.Length = 2 Then
+                    GCON.syKonstanten.gSQLserver = xDBparts(0)
+                    xCnn.Connect(xDBparts(1), "S")
                 Else
                     xCnn.Connect(DB, "A")
                 End If
@@ -176,8 +176,6 @@ Partial Public Class ZendaVia
                 End If
 
                 Logfill("Synchronisieren " & xAdressen.Count_ADRESSE & " Adressen")
-
-                xCount = 0
 
                 Trace.WriteLine(xAdressen.Count_ADRESSE & " Adressen werden verarbeitet")
 
@@ -279,10 +277,10 @@ Partial Public Class ZendaVia
                         oContact.FileAsMapping = FileAsMapping.SurnameCommaGivenName
 
                         If Len(xAdresse.ADbemerkung) > 0 Then
-                            oContact.SetExtendedProperty(FilterProp_OfVo, xAdresse.ADbemerkung.ToString)
+                            oContact.SetExtendedProperty(FilterProp_Bemerkung, xAdresse.ADbemerkung.ToString)
                         Else
                             Try
-                                oContact.RemoveExtendedProperty(FilterProp_OfVo)
+                                oContact.RemoveExtendedProperty(FilterProp_Bemerkung)
                             Catch
                             End Try
                         End If
@@ -629,7 +627,7 @@ Partial Public Class ZendaVia
                                                                 Synch_AD_CI(.ADadnr, "006", "")
                                                             End Try
                                                             Try
-                                                                oContact.TryGetProperty(FilterProp_OfVo, .ADbemerkung)
+                                                                oContact.TryGetProperty(FilterProp_Bemerkung, .ADbemerkung)
                                                             Catch
                                                                 .ADbemerkung = ""
                                                             End Try
@@ -637,9 +635,9 @@ Partial Public Class ZendaVia
                                                             ' ADaeuser is kept across Update_ADRESSE. ADaeda is
                                                             ' then written on its own, from the contact's change
                                                             ' time.
-                                                            Dim xsyntem As String = .ADaeuser
+                                                            Dim xAeuser As String = .ADaeuser
                                                             .Update_ADRESSE(xAdresse)
-                                                            .ADaeuser = xsyntem
+                                                            .ADaeuser = xAeuser
                                                             .ADaeda = oContact.LastModifiedTime
 
                                                             .Update_ADRESSE_aeda(xAdresse)
@@ -667,8 +665,8 @@ Partial Public Class ZendaVia
                             If Not oResponse.MoreAvailable Then
                                 moreItems = False
                             Else
-                                CType(view, Microsoft.Exchange.WebServices.Data.PagedView).Offset += 50
-                                Console.WriteLine("Page #{0}", CType(view, Microsoft.Exchange.WebServices.Data.PagedView).Offset / 50)
+                                view.Offset += 50
+                                Console.WriteLine("Page #{0}", view.Offset / 50)
                             End If
 
                         Catch ex As Exception

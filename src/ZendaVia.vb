@@ -296,8 +296,8 @@ Partial Public Class ZendaVia
 				' Exchange-Mailbox must hold at least three "|"-separated parts; fewer throws
 				' here, outside any Try.
 				Dim ExUser As String = Me.ExMailbox.Split("|"c)(0)
-				Dim ExPass As String = Me.ExMailbox.Split("|"c)(1)
-				Dim ExDomain As String = Me.ExMailbox.Split("|"c)(2)
+				Dim ExName As String = Me.ExMailbox.Split("|"c)(1)
+				Dim ExPass As String = Me.ExMailbox.Split("|"c)(2)
 
 				' This callback is process-wide and accepts only certificates without SSL policy
 				' errors.
@@ -307,7 +307,7 @@ Partial Public Class ZendaVia
 									chain As X509Chain, policyErrors As SslPolicyErrors) _
 										policyErrors = SslPolicyErrors.None)
 				Me.ExService.UseDefaultCredentials = False
-				Me.ExService.Credentials = New EWS.WebCredentials(ExUser, ExDomain)
+				Me.ExService.Credentials = New EWS.WebCredentials(ExUser, ExPass)
 				Me.ExService.Url = New Uri(Me.ExServer)
 				If Me.xDebug Then Logfill("Anmeldung an " & Me.ExServer & " mit Mailbox " & ExUser & " vorbereitet (EWS)")
 			End If
