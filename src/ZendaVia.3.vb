@@ -1,10 +1,6 @@
 Imports System.IO
 Imports System.Text
-Imports GBO.Enumerations
-Imports GBO.Outlook
 Imports GCON
-Imports GCON.GlobalEnumerations
-Imports GCON.GlobConst
 Imports GBO
 Imports GCON.syFunktionen
 Imports GCON.syKonstanten
@@ -39,8 +35,8 @@ Partial Public Class ZendaVia
         Dim IncomeMail As EmailMessage = EmailMessage.Bind(ExService, email.Id, eMailPropSet)
         ' The same temp name is used on every call, so each run overwrites the previous file. It
         ' is copied into the document store further down and then deleted.
-        Dim MSGTempFile = gTempPath + "\emailanfrage.eml"
-        Using emlStream = New FileStream(MSGTempFile, FileMode.Create, FileAccess.Write)
+        Dim EMLTempFile = gTempPath + "\emailanfrage.eml"
+        Using emlStream = New FileStream(EMLTempFile, FileMode.Create, FileAccess.Write)
             emlStream.Write(IncomeMail.MimeContent.Content, 0, IncomeMail.MimeContent.Content.Length)
         End Using
         Dim KAMPR As New KAMPR
@@ -128,9 +124,7 @@ Weiter:
                         body.DocumentType.Remove()
                     Catch
                     End Try
-                    Dim bd2 = System.Xml.Linq.XElement.Parse(body.ToString)
-                    Dim bd3 = RemoveAllNamespaces(bd2)
-                    KAMPR.KPRxml = System.Net.WebUtility.HtmlEncode(bd3.ToString)
+                    KAMPR.KPRxml = System.Net.WebUtility.HtmlEncode(RemoveAllNamespaces(System.Xml.Linq.XElement.Parse(body.ToString)).ToString)
                 Catch ex As Exception
                     KAMPR.KPRxml = "* Fehler bei einlesen des XML-Inhalts"
                 End Try
@@ -217,9 +211,8 @@ Weiter:
                 Dim mKonsument As XmlElement
                 mKonsument = formelement("interessent")
                 If Not mKonsument Is Nothing Then
-                    Dim mElement As XmlElement = mKonsument
                     Try
-                        Kunden_Email = mElement("email").InnerText
+                        Kunden_Email = mKonsument("email").InnerText
                     Catch
                     End Try
                     Try
@@ -229,24 +222,23 @@ Weiter:
                     ' Stored as "email | phone" when a phone number is present.
                     KAMPR.KPRmailtel = Kunden_Email
                     Try
-                        If mElement("tel").InnerText <> "" Then KAMPR.KPRmailtel = KAMPR.KPRmailtel + " | " + Trim(mElement("tel").InnerText)
+                        If mKonsument("tel").InnerText <> "" Then KAMPR.KPRmailtel = KAMPR.KPRmailtel + " | " + Trim(mKonsument("tel").InnerText)
                     Catch
                     End Try
                     Try
-                        KAMPR.KPRname = Trim(mElement("vorname").InnerText + " " + mElement("nachname").InnerText)
+                        KAMPR.KPRname = Trim(mKonsument("vorname").InnerText + " " + mKonsument("nachname").InnerText)
                     Catch
                     End Try
                     Try
-                        If Trim(mElement("anrede").InnerText) <> "" Then KAMPR.KPRname = Trim(mElement("anrede").InnerText) + " " + KAMPR.KPRname
+                        If Trim(mKonsument("anrede").InnerText) <> "" Then KAMPR.KPRname = Trim(mKonsument("anrede").InnerText) + " " + KAMPR.KPRname
                     Catch
                     End Try
                     Try
                         ' VB has no escape sequences, so this turns the literal text \r and \n
                         ' into real line breaks.
-                        KAMPR.KPRbemerkungen = Trim(mElement("anfrage").InnerText).Replace("\r", vbCr).Replace("\n", vbLf)
+                        KAMPR.KPRbemerkungen = Trim(mKonsument("anfrage").InnerText).Replace("\r", vbCr).Replace("\n", vbLf)
                     Catch
                     End Try
-                    mElement = Nothing
                 End If
                 Exit For
             ElseIf KAMPR.KPRherkunft = "wixforms.com" And (KAMPR.KPRtext.ToLower.Contains("carat") Or KAMPR.KPRtext.ToLower.Contains("annelies q.")) Then
@@ -262,7 +254,7 @@ Weiter:
                             For pageNumber As Integer = 1 To pages
                                 Dim pageText As String = PdfTextExtractor.GetTextFromPage(reader, pageNumber)
                                 Dim lines As String() = pageText.Split(New String() {vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                                Dim Tags As Boolean
+                                Dim InMessage As Boolean
                                 For Each line As String In lines
                                     ' The per-line Try lets one bad line be skipped without losing
                                     ' the others.
@@ -278,10 +270,10 @@ Weiter:
                                         End If
                                         If line.StartsWith("Phone*: ") Then KAMPR.KPRmailtel = KAMPR.KPRmailtel & " | " & line.Substring(8).Trim()
                                         If line.StartsWith("I have read") Then
-                                            Tags = False
+                                            InMessage = False
                                         End If
                                         If line.StartsWith("Herkunft Anfrage") Then
-                                            Tags = False
+                                            InMessage = False
                                             ' Takes the text after the last "-", or after the last
                                             ' "/" if there is no "-". For example, "...-812" gives
                                             ' 812. Without either, herkunftprojekt is Nothing,
@@ -299,10 +291,10 @@ Weiter:
                                                 If line.Contains("munich-living") Then KAMPR.KPRprojektnr = 919
                                             End If
                                         End If
-                                        If Tags Then KAMPR.KPRbemerkungen = Trim(KAMPR.KPRbemerkungen + " " + line)
+                                        If InMessage Then KAMPR.KPRbemerkungen = Trim(KAMPR.KPRbemerkungen + " " + line)
                                         If line.StartsWith("Message (optional): ") Or line.StartsWith("Nachricht (optional): ") Then
                                             KAMPR.KPRbemerkungen = Trim(line.Substring(line.IndexOf(": ") + 2))
-                                            Tags = True
+                                            InMessage = True
                                         End If
                                     Catch ex As Exception
                                     End Try
@@ -431,7 +423,7 @@ Weiter:
         rGFALL.GFklasse = "0"
 
         mStore = New SYSTORE()
-        Dim fi = New FileInfo(MSGTempFile)
+        Dim fi = New FileInfo(EMLTempFile)
         Dim StoreFile As String
         Dim StoreFileName As String
         Dim STid As Long
@@ -441,10 +433,10 @@ Weiter:
             ' ".eml" added.
             StoreFileName = CreateFileName(rKAMP.KPprojektnr, rGFALL.GFgfnummer, STid, "GF", Left(rGFALL.GFbezeichnung, 50)) + ".eml"
             StoreFile = gFilePath + StoreFileName
-            Trace.WriteLine("SavedMsgFile=" + MSGTempFile)
+            Trace.WriteLine("SavedMsgFile=" + EMLTempFile)
             Trace.WriteLine("DocAblage=" + StoreFile)
 
-            FileCopy(MSGTempFile, StoreFile)
+            FileCopy(EMLTempFile, StoreFile)
             If fi.Exists Then fi.Delete()
         Catch ex As Exception
             Logfill("Fehler beim Kopieren der EML-Datei:" + ControlChars.NewLine + ex.ToString)
@@ -456,7 +448,7 @@ Weiter:
             mStore.SThnr = 1
             mStore.STtitel = rGFALL.GFbezeichnung
             mStore.STdatum = Now
-            mStore.STfileorig = MSGTempFile
+            mStore.STfileorig = EMLTempFile
             mStore.STfilename = StoreFileName
             mStore.STfilesize = fi.Length
             ' Drops the leading dot, so ".eml" becomes "eml".
@@ -473,7 +465,7 @@ Weiter:
         End Try
         rGFALL.GFfiletype = mStore.STfiletype
         rGFALL.GFAart = "E"
-        rGFALL.GFAvorlage = MSGTempFile
+        rGFALL.GFAvorlage = EMLTempFile
         rGFALL.GFAjournal = -1
         rGFALL.GFAstoreid = STid
 
