@@ -17,9 +17,9 @@ Partial Public Class ZendaVia
 
         Dim nextline As String
         Dim ADanrede As String
-        Dim enddate As DateTime
+        Dim lastModified As DateTime
         Dim ADtitel As String
-        Dim ADvnf2 As String
+        Dim ADtitelBText As String
         Dim ADznf1 As String
         Dim ADstrasse As String
         Dim ADland As String
@@ -48,15 +48,15 @@ Partial Public Class ZendaVia
         Dim ADvorname As String
         Dim adressename2 As String
         Dim ADmittelname As String
-        Dim other1 As String
-        Dim other2 As String
+        Dim ADemail2 As String
+        Dim ADemail3 As String
 
         Dim ADanredeText As String
 
 
-        Dim pd = New ExtendedPropertyDefinition(14917, MapiPropertyType.String)
-        Dim pd1 = New ExtendedPropertyDefinition(14853, MapiPropertyType.String)
-        Dim pd2 = New ExtendedPropertyDefinition(4096, MapiPropertyType.String)
+        Dim pdAnrede = New ExtendedPropertyDefinition(14917, MapiPropertyType.String)
+        Dim pdTitelB = New ExtendedPropertyDefinition(14853, MapiPropertyType.String)
+        Dim pdBemerkung = New ExtendedPropertyDefinition(4096, MapiPropertyType.String)
         Console.WriteLine("Contact:" & nContact.DisplayName)
         Try
             ADnachname = CheckDBNull(nContact.Surname, enumObjectType.StrType)
@@ -67,19 +67,19 @@ Partial Public Class ZendaVia
                 ADmittelname = ""
             End Try
             Try
-                nContact.TryGetProperty(Of String)(pd, ADanredeText)
+                nContact.TryGetProperty(Of String)(pdAnrede, ADanredeText)
             Catch
                 ADanredeText = ""
             End Try
             Try
 
-                nContact.TryGetProperty(Of String)(pd1, ADvnf2)
+                nContact.TryGetProperty(Of String)(pdTitelB, ADtitelBText)
 
             Catch
-                ADvnf2 = ""
+                ADtitelBText = ""
             End Try
             Try
-                nContact.TryGetProperty(Of String)(pd2, ADbemerkung)
+                nContact.TryGetProperty(Of String)(pdBemerkung, ADbemerkung)
 
             Catch
                 ADbemerkung = ""
@@ -90,14 +90,14 @@ Partial Public Class ZendaVia
                 ADemail = ""
             End Try
             Try
-                other1 = CheckDBNull(nContact.EmailAddresses(EmailAddressKey.EmailAddress2).Address, enumObjectType.StrType)
+                ADemail2 = CheckDBNull(nContact.EmailAddresses(EmailAddressKey.EmailAddress2).Address, enumObjectType.StrType)
             Catch
-                other1 = ""
+                ADemail2 = ""
             End Try
             Try
-                other2 = CheckDBNull(nContact.EmailAddresses(EmailAddressKey.EmailAddress3).Address, enumObjectType.StrType)
+                ADemail3 = CheckDBNull(nContact.EmailAddresses(EmailAddressKey.EmailAddress3).Address, enumObjectType.StrType)
             Catch
-                other2 = ""
+                ADemail3 = ""
             End Try
 
 
@@ -215,7 +215,7 @@ Partial Public Class ZendaVia
                 ADhaupt = ""
             End Try
 
-            enddate = CheckDBNull(nContact.LastModifiedTime, enumObjectType.DateType)
+            lastModified = CheckDBNull(nContact.LastModifiedTime, enumObjectType.DateType)
 
             ' A non-empty remark loses its final character before cleanup.
             If Not (Len(ADbemerkung) < 1) Then ADbemerkung = ADbemerkung.Substring(0, Len(ADbemerkung) - 1)
@@ -369,9 +369,9 @@ Partial Public Class ZendaVia
 
             End Select
 
-            ' A title taken from the salutation wins over the value read into ADvnf2. An
+            ' A title taken from the salutation wins over the value read into ADtitelBText. An
             ' unassigned ADcititel compares equal to "" in VB, so the fallback also applies then.
-            If ADcititel = "" Then ADcititel = ADvnf2
+            If ADcititel = "" Then ADcititel = ADtitelBText
             If Len(ADcititel) > 0 Then
                 ADtitel = get_Code("TITEL", Trim(ADcititel))
             Else
@@ -505,13 +505,13 @@ Partial Public Class ZendaVia
             ' contact entries under fixed codes, one call each, whether or not they are empty.
             Synch_AD_CI(T.ADadnr, "001", ADandere)
             Synch_AD_CI(T.ADadnr, "002", ADautotel)
-            Synch_AD_CI(T.ADadnr, "003", other1)
-            Synch_AD_CI(T.ADadnr, "004", other2)
+            Synch_AD_CI(T.ADadnr, "003", ADemail2)
+            Synch_AD_CI(T.ADadnr, "004", ADemail3)
             Synch_AD_CI(T.ADadnr, "006", ADfirmentel)
 
             T.ADeruser = "*SERVICE"
             ' The creation date is the contact's last-modified time, not the time of import.
-            T.ADerda = enddate
+            T.ADerda = lastModified
             T.Insert_ADRESSE(T)
             Return T.ADadnr
         Catch ex As Exception
