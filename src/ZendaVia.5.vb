@@ -122,15 +122,12 @@ Partial Public Class ZendaVia
         ' Element and attribute names keep only their local part, and xmlns declarations are
         ' dropped. For example, <a:x xmlns:a="u" a:id="1"> becomes <x id="1">. Two attributes with
         ' the same local name from different namespaces make the constructor throw.
-        Return New XElement(e.Name.LocalName, e.Nodes().[Select](Function(n) If(TypeOf n Is XElement, RemoveAllNamespaces(TryCast(n, XElement)), n)), If(Not e.HasAttributes, Nothing, e.Attributes().Where(Function(a) Not a.IsNamespaceDeclaration).[Select](Function(a) New XAttribute(a.Name.LocalName, a.Value))))
+        Return New XElement(e.Name.LocalName, e.Nodes().Select(Function(n) If(TypeOf n Is XElement, RemoveAllNamespaces(TryCast(n, XElement)), n)), If(Not e.HasAttributes, Nothing, e.Attributes().Where(Function(a) Not a.IsNamespaceDeclaration).Select(Function(a) New XAttribute(a.Name.LocalName, a.Value))))
     End Function
 
     Private Function IsValidEmail(email As String) As Boolean
         Try
-            Dim test As String = "^[a-zA-Z0-9._%+-]+@[a-zA-Z0-9.-]+\.[a-zA-Z]{2,}$"
-            Dim lRegex As Regex = New Regex(test)
-            Dim lMatch As Match = lRegex.Match(email)
-            Return lMatch.Success
+            Return Regex.IsMatch(email, "^[a-zA-Z0-9._%+-]+@[a-zA-Z0-9.-]+\.[a-zA-Z]{2,}$")
         Catch ex As FormatException
             Return False
         End Try
@@ -142,11 +139,11 @@ Partial Public Class ZendaVia
         ' Substring(6) skips the first six characters of xApplPath and throws when it is shorter;
         ' this happens outside the Try blocks. One file is written per day, named from the year
         ' and the two-digit month and day.
-        Dim NowFil As String = (xApplPath.Substring(6) & "\Log\" & "ZendaVia_" & Now.Year & Format(Now.Month, "00") & Format(Now.Day, "00") & ".log").Replace("\"c, Path.DirectorySeparatorChar)
+        Dim xLogfile As String = (xApplPath.Substring(6) & "\Log\" & "ZendaVia_" & Now.Year & Format(Now.Month, "00") & Format(Now.Day, "00") & ".log").Replace("\"c, Path.DirectorySeparatorChar)
 
         Try
-            If File.Exists(NowFil) Then
-                Dim fileInfo As FileInfo = New FileInfo(NowFil)
+            If File.Exists(xLogfile) Then
+                Dim fileInfo As FileInfo = New FileInfo(xLogfile)
                 ' A day's file over 20,000,000 bytes is deleted, and the next write starts it
                 ' again, so that day's earlier entries are lost.
                 If fileInfo.Length > 20000000 Then
@@ -160,8 +157,8 @@ Partial Public Class ZendaVia
         Trace.WriteLine(Now.ToLongTimeString + vbTab + lMsgText)
 
         Try
-            If File.Exists(NowFil) = False Then
-                Dim sw As StreamWriter = New StreamWriter(NowFil)
+            If File.Exists(xLogfile) = False Then
+                Dim sw As StreamWriter = New StreamWriter(xLogfile)
                 ' An empty message writes a line holding one space instead of a time-stamped line.
                 If lMsgText.Length > 0 Then
                     sw.WriteLine(Now.ToShortDateString + vbTab + Now.ToLongTimeString + vbTab + lMsgText)
@@ -170,7 +167,7 @@ Partial Public Class ZendaVia
                 End If
                 sw.Close()
             Else
-                Dim sw As StreamWriter = File.AppendText(NowFil)
+                Dim sw As StreamWriter = File.AppendText(xLogfile)
                 If lMsgText.Length > 0 Then
                     sw.WriteLine(Now.ToShortDateString + vbTab + Now.ToLongTimeString + vbTab + lMsgText)
                 Else
@@ -185,44 +182,37 @@ Partial Public Class ZendaVia
     End Sub
 
     Private Sub Test_EWS()
-        Dim nVmeaSearchText As Object = String.Empty
-        Dim nVmeaSearchFolder As Object = String.Empty
+        Dim FilterProp_Entry As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(DefaultExtendedPropertySet.Address, 32847, MapiPropertyType.String)
+        Dim FilterProp_Anrede As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(14917, MapiPropertyType.String)
+        Dim FilterProp_TitelB As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(14853, MapiPropertyType.String)
 
-        Dim ContactTypOptProp As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(DefaultExtendedPropertySet.Address, 32847, MapiPropertyType.[String])
-        Dim oVmeaKdnrPropDef As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(14917, MapiPropertyType.[String])
-        Dim ADdaten_add As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(14853, MapiPropertyType.[String])
+        Dim FilterProps As Microsoft.Exchange.WebServices.Data.PropertySet
 
-        Dim oPropertySetContact_Include As Microsoft.Exchange.WebServices.Data.PropertySet
-        Dim oPropertySetContact_01Kdnr As Microsoft.Exchange.WebServices.Data.PropertySet
-
-        Dim lContacts As Microsoft.Exchange.WebServices.Data.FindItemsResults(Of Microsoft.Exchange.WebServices.Data.Item)
         Dim lContact As Microsoft.Exchange.WebServices.Data.Contact
 
-        Dim VMEA_ExtPropDef As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(4096, MapiPropertyType.[String])
+        Dim FilterProp_Bemerkung As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(4096, MapiPropertyType.String)
 
-        oPropertySetContact_Include = New Microsoft.Exchange.WebServices.Data.PropertySet(Microsoft.Exchange.WebServices.Data.BasePropertySet.FirstClassProperties, VMEA_ExtPropDef, ContactTypOptProp, oVmeaKdnrPropDef, ADdaten_add)
-        oPropertySetContact_Include.RequestedBodyType = Microsoft.Exchange.WebServices.Data.BodyType.Text
+        FilterProps = New Microsoft.Exchange.WebServices.Data.PropertySet(Microsoft.Exchange.WebServices.Data.BasePropertySet.FirstClassProperties, FilterProp_Bemerkung, FilterProp_Entry, FilterProp_Anrede, FilterProp_TitelB)
+        FilterProps.RequestedBodyType = Microsoft.Exchange.WebServices.Data.BodyType.Text
 
-        oPropertySetContact_01Kdnr = New Microsoft.Exchange.WebServices.Data.PropertySet(Microsoft.Exchange.WebServices.Data.BasePropertySet.FirstClassProperties, ContactTypOptProp, oVmeaKdnrPropDef)
+        Dim lFolder = Folder.Bind(ExService, WellKnownFolderName.Contacts)
 
-        Dim lfolderid = Folder.Bind(ExService, WellKnownFolderName.Contacts)
-
-        Dim lSearchFilter As Microsoft.Exchange.WebServices.Data.SearchFilter = New Microsoft.Exchange.WebServices.Data.SearchFilter.IsEqualTo(ContactTypOptProp, "1930")
+        Dim lSearchFilter As Microsoft.Exchange.WebServices.Data.SearchFilter = New Microsoft.Exchange.WebServices.Data.SearchFilter.IsEqualTo(FilterProp_Entry, "1930")
 
         ' Only the first contact matching the filter is read and changed.
         Dim view As New Microsoft.Exchange.WebServices.Data.ItemView(1)
-        view.PropertySet = oPropertySetContact_Include
+        view.PropertySet = FilterProps
 
         Dim findResults As Microsoft.Exchange.WebServices.Data.FindItemsResults(Of Microsoft.Exchange.WebServices.Data.Item)
-        findResults = ExService.FindItems(lfolderid.Id, lSearchFilter, view)
+        findResults = ExService.FindItems(lFolder.Id, lSearchFilter, view)
 
         If findResults.Items.Count > 0 Then
             lContact = CType(findResults.Items(0), Microsoft.Exchange.WebServices.Data.Contact)
 
-            With CType(lContact, Microsoft.Exchange.WebServices.Data.Contact)
-                lContact.SetExtendedProperty(ContactTypOptProp, "9999")
-                lContact.SetExtendedProperty(oVmeaKdnrPropDef, "Dr.")
-                lContact.SetExtendedProperty(VMEA_ExtPropDef, "Body über ExtendedProperty")
+            With lContact
+                lContact.SetExtendedProperty(FilterProp_Entry, "9999")
+                lContact.SetExtendedProperty(FilterProp_Anrede, "Dr.")
+                lContact.SetExtendedProperty(FilterProp_Bemerkung, "Body über ExtendedProperty")
 
                 .Surname = "TEST Familienname (upd)"
                 .GivenName = lContact.GivenName
@@ -250,11 +240,11 @@ Partial Public Class ZendaVia
 
         ' The contact changed above now holds "9999", so the second search looks for that value and
         ' hard-deletes the test contact with no recovery.
-        findResults = ExService.FindItems(lfolderid.Id, New Microsoft.Exchange.WebServices.Data.SearchFilter.IsEqualTo(ContactTypOptProp, "9999"), view)
+        findResults = ExService.FindItems(lFolder.Id, New Microsoft.Exchange.WebServices.Data.SearchFilter.IsEqualTo(FilterProp_Entry, "9999"), view)
         If findResults.Items.Count > 0 Then
             lContact = CType(findResults.Items(0), Microsoft.Exchange.WebServices.Data.Contact)
 
-            With CType(lContact, Microsoft.Exchange.WebServices.Data.Contact)
+            With lContact
                 .Delete(DeleteMode.HardDelete)
             End With
         End If
@@ -272,23 +262,22 @@ Partial Public Class ZendaVia
         ' one of 300 yields 300, and an empty one asks for 1000.
         Dim nAnzahl As Integer = If(oContacts.TotalCount > 0 And oContacts.TotalCount < 1000, oContacts.TotalCount, 1000)
 
-        Dim vmeaSearchText As Object = String.Empty
-        Dim vmeaSearchFolder As Object = String.Empty
-        Dim ContactTypOptProp As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(DefaultExtendedPropertySet.Address, 32847, MapiPropertyType.[String])
-        Dim oVmeaKdnrPropDef As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(14917, MapiPropertyType.[String])
-        Dim oPropertySetDD_Contact_01 As Microsoft.Exchange.WebServices.Data.PropertySet = New Microsoft.Exchange.WebServices.Data.PropertySet(Microsoft.Exchange.WebServices.Data.BasePropertySet.FirstClassProperties, ContactTypOptProp, oVmeaKdnrPropDef)
+        Dim vADnr As Object = String.Empty
+        Dim FilterProp_Entry As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(DefaultExtendedPropertySet.Address, 32847, MapiPropertyType.String)
+        Dim FilterProp_Anrede As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(14917, MapiPropertyType.String)
+        Dim FilterProps As Microsoft.Exchange.WebServices.Data.PropertySet = New Microsoft.Exchange.WebServices.Data.PropertySet(Microsoft.Exchange.WebServices.Data.BasePropertySet.FirstClassProperties, FilterProp_Entry, FilterProp_Anrede)
 
-        Dim lViewDD_Contact_01 As Microsoft.Exchange.WebServices.Data.ItemView = New Microsoft.Exchange.WebServices.Data.ItemView(nAnzahl) With {.PropertySet = oPropertySetDD_Contact_01}
+        Dim view As Microsoft.Exchange.WebServices.Data.ItemView = New Microsoft.Exchange.WebServices.Data.ItemView(nAnzahl) With {.PropertySet = FilterProps}
 
         Dim findResults As Microsoft.Exchange.WebServices.Data.FindItemsResults(Of Microsoft.Exchange.WebServices.Data.Item)
-        findResults = ExService.FindItems(WellKnownFolderName.Contacts, lViewDD_Contact_01)
+        findResults = ExService.FindItems(WellKnownFolderName.Contacts, view)
 
         For Each contact In findResults.Items
             If TypeOf contact Is Microsoft.Exchange.WebServices.Data.Contact Then
 
                 With TryCast(contact, Microsoft.Exchange.WebServices.Data.Contact)
-                    CType(contact, Microsoft.Exchange.WebServices.Data.Contact).TryGetProperty(ContactTypOptProp, vmeaSearchText)
-                    Console.WriteLine(CType(contact, Microsoft.Exchange.WebServices.Data.Contact).DisplayName & " (" & vmeaSearchText & ")")
+                    .TryGetProperty(FilterProp_Entry, vADnr)
+                    Console.WriteLine(.DisplayName & " (" & vADnr & ")")
 
                     For Each oEEXtPropContact In contact.ExtendedProperties
                         Console.WriteLine("-- " & oEEXtPropContact.PropertyDefinition.Id & " | " & oEEXtPropContact.PropertyDefinition.Tag & " | " & oEEXtPropContact.Value)
@@ -307,26 +296,25 @@ Partial Public Class ZendaVia
 
         Dim vADnr As String
 
-        Dim ContactTypOptProp As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(DefaultExtendedPropertySet.Address, 32847, MapiPropertyType.[String])
-        Dim oVmeaKdnrPropDef As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(14917, MapiPropertyType.[String])
+        Dim FilterProp_Entry As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(DefaultExtendedPropertySet.Address, 32847, MapiPropertyType.String)
+        Dim FilterProp_Anrede As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(14917, MapiPropertyType.String)
 
-        Dim ADdaten_add As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(14853, MapiPropertyType.[String])
+        Dim FilterProp_TitelB As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(14853, MapiPropertyType.String)
 
-        Dim VMEA_ExtPropDef As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(4096, MapiPropertyType.[String])
+        Dim FilterProp_Bemerkung As ExtendedPropertyDefinition = New Microsoft.Exchange.WebServices.Data.ExtendedPropertyDefinition(4096, MapiPropertyType.String)
 
-        Dim oPropertySetContact_Include As Microsoft.Exchange.WebServices.Data.PropertySet = New Microsoft.Exchange.WebServices.Data.PropertySet(Microsoft.Exchange.WebServices.Data.BasePropertySet.FirstClassProperties, VMEA_ExtPropDef, ContactTypOptProp, oVmeaKdnrPropDef, ADdaten_add)
-        oPropertySetContact_Include.RequestedBodyType = Microsoft.Exchange.WebServices.Data.BodyType.Text
+        Dim FilterProps As Microsoft.Exchange.WebServices.Data.PropertySet = New Microsoft.Exchange.WebServices.Data.PropertySet(Microsoft.Exchange.WebServices.Data.BasePropertySet.FirstClassProperties, FilterProp_Bemerkung, FilterProp_Entry, FilterProp_Anrede, FilterProp_TitelB)
+        FilterProps.RequestedBodyType = Microsoft.Exchange.WebServices.Data.BodyType.Text
 
-        Dim lSearchFilter As Microsoft.Exchange.WebServices.Data.SearchFilter
-        Dim nInter As Integer = 0
+        Dim nOffset As Integer = 0
         Dim nMoreItems As Boolean = True
         Dim ItemView1 As Microsoft.Exchange.WebServices.Data.ItemView
         Dim lConString() As String
 
         Dim db As New GCON.dbConnection
 
-        ItemView1 = New Microsoft.Exchange.WebServices.Data.ItemView(50, nInter)
-        ItemView1.PropertySet = oPropertySetContact_Include
+        ItemView1 = New Microsoft.Exchange.WebServices.Data.ItemView(50, nOffset)
+        ItemView1.PropertySet = FilterProps
 
         lFolder = Microsoft.Exchange.WebServices.Data.Folder.Bind(ExService, Microsoft.Exchange.WebServices.Data.WellKnownFolderName.Contacts)
         If xDebug Then EventLog.WriteEntry("Kontakte (Default): " & lFolder.DisplayName)
@@ -385,17 +373,17 @@ Partial Public Class ZendaVia
                     Try
                         ' When the property is absent, vADnr comes back as Nothing, and
                         ' Len(Nothing) is 0, so such a contact is logged as "C add" below.
-                        oContakt.TryGetProperty(Of [String])(ContactTypOptProp, vADnr)
+                        oContakt.TryGetProperty(Of String)(FilterProp_Entry, vADnr)
                     Catch ex As Exception
                         vADnr = ""
                     End Try
 
                     With oContakt
                         Try
-                            ' Sensitivity 0 is Normal, so private, personal and confidential
-                            ' contacts are never compared, nor are contacts with an empty display
+                            ' Only Normal contacts are compared: private, personal and
+                            ' confidential ones are not, nor are contacts with an empty display
                             ' name.
-                            If .Sensitivity = 0 And .DisplayName <> "" Then
+                            If .Sensitivity = Sensitivity.Normal And .DisplayName <> "" Then
 
                                 If Len(vADnr) = 0 Then
                                     Logfill("C add - " & .Subject & " (" & vADnr & ")")
