@@ -155,7 +155,7 @@ Public Class PelvetorSynchKampagnen
                                             xSavedMsgFile = gUserApplPath & "\temp\" & xMailItem.EntryID & ".msg"
                                         End If
                                         System.IO.Directory.CreateDirectory(gUserApplPath & "\temp")
-                                        DirectCast(xMailItem, Redemption.IRDOMail).SaveAs(xSavedMsgFile)
+                                        xMailItem.SaveAs(xSavedMsgFile)
                                     Catch ex As Exception
                                         Logfill("FEHLER: Mail konnte nicht gespeichert werden." & vbNewLine & ex.ToString, False)
                                         Logfill("", False)
@@ -391,17 +391,17 @@ nxt:
     ''' The search is depth-first and late-bound and returns the first folder whose FolderPath
     ''' matches exactly. It returns Nothing when no folder matches.
     ''' </summary>
-    Private Function FindEmailFolder(ByVal F As Object, ByVal ExFolder As String)
+    Private Function FindEmailFolder(ByVal nFolders As Object, ByVal ExFolder As String)
 
-        For Each fldr In F
+        For Each fldr In nFolders
 
             If fldr.FolderPath = ExFolder Then
                 Return fldr
             End If
             If fldr.Folders.Count > 0 Then
 
-                Dim cnt = FindEmailFolder(fldr.Folders, ExFolder)
-                If cnt IsNot Nothing Then Return cnt
+                Dim xFolder = FindEmailFolder(fldr.Folders, ExFolder)
+                If xFolder IsNot Nothing Then Return xFolder
 
             End If
 

@@ -52,12 +52,7 @@ Public Class RDOFolder
     End Property
 End Class
 
-Public Interface IRDOMail
-    Sub SaveAs(Path As String)
-End Interface
-
 Public Class RDOMail
-    Implements IRDOMail
     Private xFile As String
     Private m As MimeMessage
 
@@ -158,7 +153,7 @@ Public Class RDOMail
         m.WriteTo(xFile)
     End Sub
 
-    Public Sub SaveAs(Path As String) Implements IRDOMail.SaveAs
+    Public Sub SaveAs(Path As String)
         Using xEml As New MemoryStream, xMsg As FileStream = File.Create(Path)
             m.WriteTo(xEml)
             xEml.Position = 0
