@@ -1,4 +1,4 @@
-' Job 4: EWS campaign inquiries, from the campaign inbox to leads, business cases and the document store.
+' EWS campaign inquiries, from the campaign inbox to leads, business cases and the document store.
 Public Class CampaignTests
 
     Private Const Box As String = "anfragen@pelvetor.test"

@@ -1,4 +1,4 @@
-' Jobs 2 and 3: EWS contact sync between ADRESSE rows and the contacts of the mailbox's folder Contacts.
+' EWS contact sync between ADRESSE rows and the contacts of the mailbox's folder Contacts.
 Public Class ContactSyncTests
 
     Private Const Box As String = "sync@pelvetor.test"

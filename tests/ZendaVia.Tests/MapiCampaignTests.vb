@@ -1,4 +1,4 @@
-' Job 8: PelvetorSynchKampagnen.Verarbeite_Kampagnen, called as its caller does after GCON's Connect.
+' PelvetorSynchKampagnen.Verarbeite_Kampagnen, called as its caller does after GCON's Connect.
 Public Class MapiCampaignTests
 
     Private Const Seed As String = "

@@ -1,4 +1,4 @@
-' Jobs 5, 6 and 7: the Office 365 path (MSAL token from the sign-in stand-in, then impersonated mailboxes).
+' The Office 365 path (MSAL token from the sign-in stand-in, then impersonated mailboxes).
 Public Class Office365Tests
 
     Private Function Run365(ParamArray settings As String()) As String
@@ -81,7 +81,7 @@ INSERT INTO ADRESSE (ADadnr, ADadtype, ADanrede, ADtitel, ADznf1, ADvnf2, ADsube
             {"image/jpeg", "foto.jpg", "/9j/4AAQ", "base64"}))
         Dim text = Run365()
 
-        ' Job 6: lead, case with the filed .eml, participant for the known sender.
+        ' Inquiry: lead, case with the filed .eml, participant for the known sender.
         Dim k = Rows("SELECT * FROM KAMPR").Rows.Cast(Of DataRow).Single()
         Assert.Equal({"1", "VK", "100", "T1", "010", "20", "Sam Sucher", "sam@kunde.test | 0664 1", "Ist T1 frei?"},
                      {k!KPRkid, k!KPRart, k!KPRprojektnr, k!KPReinheitennr, k!KPRbereich, k!KPRadnr, k!KPRname, k!KPRmailtel, k!KPRbemerkungen}.Select(Function(o) o.ToString()))
@@ -91,7 +91,7 @@ INSERT INTO ADRESSE (ADadnr, ADadtype, ADanrede, ADtitel, ADznf1, ADvnf2, ADsube
         Assert.Empty(Files("anfrage@pelvetor.test", "Inbox"))
         Assert.Single(Files("anfrage@pelvetor.test", "Deleted Items"))
 
-        ' Job 7: defect, new contact address, image, case with both buyers, confirmation over SMTP.
+        ' Defect report: defect, new contact address, image, case with both buyers, confirmation over SMTP.
         Dim d = Rows("SELECT * FROM MAENGEL").Rows.Cast(Of DataRow).Single()
         Assert.Equal({"100", "T1", "EG", "Eigen Eva", "10", "11", "MB", "2", "2", "Riss in der Wand"},
                      {d!MNGprojektnr, d!MNGeinheitennr, d!MNGgeschoss, d!MNGgemeldet_von, d!MNGadnrEH, d!MNGadnr2EH, d!MNGzustaendig, d!MNGmangelart, d!MNGraum, d!MNGbeschreibung}.Select(Function(o) o.ToString()))

@@ -1,4 +1,4 @@
-' Job 1: start, schedule and stop of the service.
+' Start, schedule and stop of the service.
 Public Class ServiceTests
 
     Private Const Seed As String = "
