@@ -187,8 +187,6 @@ Partial Public Class ZendaVia
                         If xDebug = True Then Logfill("SQL=" & xSQL)
 
                         Logfill("Synchronisieren " & AddressList.Count_ADRESSE & " Adressen")
-                        Dim ProcessedCount As Long
-                        ProcessedCount = 0
 
                         Dim CurrentAddress As ADRESSE
                         Dim ContactFilter As SearchFilter
